@@ -1,0 +1,8 @@
+namespace ElbeVex.Core
+{
+    public interface IWizardPage
+    {
+        bool IsValid();
+        void SyncToJob();
+    }
+}
