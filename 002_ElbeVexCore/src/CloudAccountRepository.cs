@@ -34,7 +34,7 @@ namespace ElbeVex.Core
             _filePath = filePath;
         }
 
-        public CloudAccount? GetAccountById(string accountId)
+        public CloudAccount? GetAccountById(string? accountId)
         {
             if (string.IsNullOrWhiteSpace(accountId))
                 return null;

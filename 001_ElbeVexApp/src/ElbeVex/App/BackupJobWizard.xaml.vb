@@ -18,7 +18,7 @@ Partial Public Class BackupJobWizard
         NewJob = New BackupJob With {
         .JobId = Guid.NewGuid,
         .Name = String.Empty, ' Start with an empty name
-        .ProviderType = ProviderType.Local,
+        .ProviderType = ProviderType.LocalNetwork,
         .Status = "Idle",
         .IsEnabled = True,
         .SourcePaths = New List(Of String),

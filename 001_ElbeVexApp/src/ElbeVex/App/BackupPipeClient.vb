@@ -300,7 +300,7 @@ Namespace ElbeVex.App
 
                 ' Any missing, undecryptable or blank password cancels the run before anything is
                 ' sent. An encrypted job is never started without its password.
-                If archiveEncMode = BackupEncryptionMode.AES256Zip Then
+                If archiveEncMode = BackupEncryptionMode.Aes256Zip Then
                     If String.IsNullOrWhiteSpace(matched.ArchivePasswordEncrypted) Then
                         Debug.WriteLine($"[BackupPipeClient] RunNowAsync: job '{matched.Name}' has AES256Zip encryption enabled but no ArchivePasswordEncrypted value.")
                         Return False
@@ -384,7 +384,7 @@ Namespace ElbeVex.App
         Public Async Function SaveJobAsync(job As BackupJob) As Task(Of Boolean)
             ' Ensure the CloudProvider display string is canonical before the job
             ' crosses the process boundary to the service.
-            If job.ProviderType = ProviderType.Local Then
+            If job.ProviderType = ProviderType.LocalNetwork Then
                 job.CloudProvider = "Local / External Storage"
             Else
                 job.CloudProvider = job.ProviderType.ToString()

@@ -271,7 +271,7 @@ Namespace ElbeVex.App
 
                         ' Every root is hinted as having children because the real count is known
                         ' only after expansion.
-                        Dim rootNode As New CloudFolderTreeNode(folder, _provider, _loadChildrenFunc, hasChildrenHint:=True)
+                        Dim rootNode As New CloudFolderTreeNode(folder, _provider, _loadChildrenFunc, canExpand:=True)
                         _rootNodes.Add(rootNode)
                     Next
                 End If
@@ -393,7 +393,7 @@ Namespace ElbeVex.App
                 For Each folder As CloudFolder In rootFolders
                     If folder Is Nothing OrElse String.IsNullOrWhiteSpace(folder.Id) Then Continue For
 
-                    Dim rootNode As New CloudFolderTreeNode(folder, _provider, _loadChildrenFunc, hasChildrenHint:=True)
+                    Dim rootNode As New CloudFolderTreeNode(folder, _provider, _loadChildrenFunc, canExpand:=True)
                     _rootNodes.Add(rootNode)
 
                     If String.Equals(folder.Id, newFolderId, StringComparison.OrdinalIgnoreCase) Then

@@ -162,7 +162,7 @@ Partial Public Class GoogleAuthHelper
         End If
 
         If Not selectedAccountIsValid Then
-            Dim authUrl As String = Await pipeClient.GetCloudAuthUrlAsync(ProviderType.Google)
+            Dim authUrl As String = Await pipeClient.GetCloudAuthUrlAsync(ProviderType.GoogleDrive)
             If String.IsNullOrWhiteSpace(authUrl) Then
                 Throw New Exception("Could not retrieve Google Auth URL. Please ensure the Elite Backup Service is running.")
             End If
@@ -172,7 +172,7 @@ Partial Public Class GoogleAuthHelper
                 Throw New Exception("Google sign-in did not return an authorization code. Please try again.")
             End If
 
-            Dim isAuthenticated As Boolean = Await pipeClient.SubmitCloudAuthCodeAsync(ProviderType.Google, authCode)
+            Dim isAuthenticated As Boolean = Await pipeClient.SubmitCloudAuthCodeAsync(ProviderType.GoogleDrive, authCode)
             If Not isAuthenticated Then
                 Throw New Exception("The service failed to validate the Google token.")
             End If
@@ -188,7 +188,7 @@ Partial Public Class GoogleAuthHelper
             End If
 
             If selectedAccount Is Nothing Then
-                Dim googleAccounts = cloudAccountRepository.GetActiveAccountsByProvider(ProviderType.Google)
+                Dim googleAccounts = cloudAccountRepository.GetActiveAccountsByProvider(ProviderType.GoogleDrive)
 
                 If googleAccounts IsNot Nothing AndAlso googleAccounts.Count > 0 Then
                     selectedAccount = googleAccounts.LastOrDefault()
@@ -207,7 +207,7 @@ Partial Public Class GoogleAuthHelper
         If pipeClient Is Nothing Then Throw New ArgumentNullException(NameOf(pipeClient))
         If cloudAccountRepository Is Nothing Then Throw New ArgumentNullException(NameOf(cloudAccountRepository))
         If existingAccount Is Nothing Then Throw New ArgumentNullException(NameOf(existingAccount))
-        If existingAccount.ProviderType <> ProviderType.Google Then Throw New InvalidOperationException("The specified cloud account is not a Google Drive account.")
+        If existingAccount.ProviderType <> ProviderType.GoogleDrive Then Throw New InvalidOperationException("The specified cloud account is not a Google Drive account.")
 
         Dim existingAccountId = existingAccount.AccountId
         Dim existingEmail = (If(existingAccount.Email, String.Empty)).Trim()
@@ -215,13 +215,13 @@ Partial Public Class GoogleAuthHelper
         If String.IsNullOrWhiteSpace(existingAccountId) Then Throw New Exception("This Google account is missing its AccountId and cannot be safely re-linked.")
         If String.IsNullOrWhiteSpace(existingEmail) Then Throw New Exception("This Google account does not have a stored email address, so it cannot be safely re-linked.")
 
-        Dim authUrl = Await pipeClient.GetCloudAuthUrlAsync(ProviderType.Google)
+        Dim authUrl = Await pipeClient.GetCloudAuthUrlAsync(ProviderType.GoogleDrive)
         If String.IsNullOrWhiteSpace(authUrl) Then Throw New Exception("Could not retrieve Google Auth URL. Please ensure the Elite Backup Service is running.")
 
         Dim authCode = Await GetAuthCodeAsync(authUrl)
         If String.IsNullOrWhiteSpace(authCode) Then Throw New Exception("Google sign-in did not return an authorization code. Please try again.")
 
-        Dim isAuthenticated = Await pipeClient.SubmitCloudAuthCodeAsync(ProviderType.Google, authCode)
+        Dim isAuthenticated = Await pipeClient.SubmitCloudAuthCodeAsync(ProviderType.GoogleDrive, authCode)
         If Not isAuthenticated Then Throw New Exception("The service failed to validate the Google token.")
 
         Dim refreshedAccount = cloudAccountRepository.GetAccountById(existingAccountId)
@@ -232,7 +232,7 @@ Partial Public Class GoogleAuthHelper
             End If
         End If
 
-        Dim googleAccounts = cloudAccountRepository.GetActiveAccountsByProvider(ProviderType.Google)
+        Dim googleAccounts = cloudAccountRepository.GetActiveAccountsByProvider(ProviderType.GoogleDrive)
         Dim matchingEmailAccount = googleAccounts.FirstOrDefault(Function(account) account IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(account.Email) AndAlso account.Email.Equals(existingEmail, StringComparison.OrdinalIgnoreCase))
 
         If matchingEmailAccount Is Nothing Then Throw New Exception("Google re-link completed, but the original linked account could not be resolved afterwards.")
@@ -243,7 +243,7 @@ Partial Public Class GoogleAuthHelper
 
     Public Shared Async Function IsTokenValidAsync(account As CloudAccount) As Task(Of Boolean)
         If account Is Nothing Then Return False
-        If account.ProviderType <> ProviderType.Google Then Return False
+        If account.ProviderType <> ProviderType.GoogleDrive Then Return False
         If String.IsNullOrWhiteSpace(account.CredentialKey) Then Return False
         If String.IsNullOrWhiteSpace(account.TokenFolderName) Then Return False
 
@@ -283,7 +283,7 @@ Partial Public Class GoogleAuthHelper
 
     Public Shared Async Function GetEmailAsync(account As CloudAccount) As Task(Of String)
         If account Is Nothing Then Return String.Empty
-        If account.ProviderType <> ProviderType.Google Then Return String.Empty
+        If account.ProviderType <> ProviderType.GoogleDrive Then Return String.Empty
         If String.IsNullOrWhiteSpace(account.CredentialKey) Then Return String.Empty
         If String.IsNullOrWhiteSpace(account.TokenFolderName) Then Return String.Empty
 
@@ -317,6 +317,45 @@ Partial Public Class GoogleAuthHelper
         Catch ex As Exception
             Debug.WriteLine($"[GoogleAuthHelper] Failed to fetch email for account '{account.AccountId}': {ex.Message}")
             Return String.Empty
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Opens the sign-in address the Service built in the browser and waits on its loopback
+    ''' redirect_uri for the authorization code, which the caller hands back with SUBMIT_AUTH_CODE.
+    ''' A refused consent, a timeout or a newer sign-in attempt ends it as a user cancellation.
+    ''' </summary>
+    Private Shared Async Function GetAuthCodeAsync(authUrl As String) As Task(Of String)
+        Dim redirectUri = System.Web.HttpUtility.ParseQueryString(New Uri(authUrl).Query)("redirect_uri")
+        If String.IsNullOrWhiteSpace(redirectUri) Then redirectUri = "http://localhost:8080/"
+        If Not redirectUri.EndsWith("/") Then redirectUri &= "/"
+
+        Dim attempt = OAuthFlowCoordinator.BeginGoogleLoopbackAttempt(AuthTimeout)
+        Try
+            Using listener As New HttpListener()
+                ' The listener starts before the browser opens, so the redirect cannot arrive first.
+                listener.Prefixes.Add(redirectUri)
+                listener.Start()
+                Process.Start(New ProcessStartInfo(authUrl) With {.UseShellExecute = True})
+
+                Dim context As HttpListenerContext
+                Try
+                    context = Await WaitForContextAsync(listener, attempt.Token)
+                Catch ex As OperationCanceledException
+                    Throw OAuthFlowCoordinator.CreateUserCancelledException("Google", ex)
+                End Try
+
+                Dim code = context.Request.QueryString("code")
+                If String.IsNullOrWhiteSpace(code) Then
+                    Await WriteBrowserResponseAsync(context, BuildCancelledHtml())
+                    Throw OAuthFlowCoordinator.CreateUserCancelledException("Google")
+                End If
+
+                Await WriteBrowserResponseAsync(context, "<html><head><title>Sign-in Complete</title></head><body><h1>Sign-in Complete</h1><p>You can close this browser window and return to ElbeVex.</p></body></html>")
+                Return code
+            End Using
+        Finally
+            OAuthFlowCoordinator.EndGoogleLoopbackAttempt(attempt)
         End Try
     End Function
 

@@ -34,7 +34,7 @@ Namespace ElbeVex.App
                 Case ProviderType.OneDrive
                     Return New BitmapImage(OneDriveIconUri)
 
-                Case ProviderType.LocalFolder
+                Case ProviderType.LocalNetwork
                     ' A local-folder path that starts with two backslashes, such as
                     ' \\server\share, is a network share.
                     If IsUncPath(job.LocalFolderPath) Then

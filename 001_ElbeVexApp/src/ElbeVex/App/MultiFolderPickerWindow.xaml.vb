@@ -67,6 +67,21 @@ Namespace ElbeVex.App
         End Sub
 
         ''' <summary>
+        ''' Shows the parts the XAML marks "Source only" or "Destination only" for the current mode.
+        ''' </summary>
+        Private Sub ConfigureForMode()
+            Dim isDestination = (_mode = FolderPickerMode.Destination)
+            If isDestination Then
+                Title = "Select Destination Folder"
+                txtHeading.Text = "Select Destination Folder"
+                txtInstruction.Text = "Highlight the folder the backups are saved to, or create a new folder in it."
+            End If
+            SelectionInfoBar.Visibility = If(isDestination, Visibility.Visible, Visibility.Collapsed)
+            btnCreateFolder.Visibility = If(isDestination, Visibility.Visible, Visibility.Collapsed)
+            SelectionCountPanel.Visibility = If(isDestination, Visibility.Collapsed, Visibility.Visible)
+        End Sub
+
+        ''' <summary>
         ''' Enumerates all system drives, adding each as a root node with lazy-loading children.
         ''' Source‐mode roots will subscribe to each node's FolderSelectionChanged so that
         ''' the count/OK button both update immediately.
@@ -75,7 +90,7 @@ Namespace ElbeVex.App
             ' An exception stops enumeration, and the drives added before it stay in the tree.
             Try
                 _rootNodes.Clear()
-                For Each driveInfo In DriveInfo.GetDrives()
+                For Each driveInfo In System.IO.DriveInfo.GetDrives()
                     ' VolumeLabel throws for a drive that is not ready, so IsReady must be tested
                     ' before reading it.
                     If driveInfo.IsReady AndAlso
@@ -93,7 +108,7 @@ Namespace ElbeVex.App
                              $"{drivePath} ({volLabel})",
                              drivePath)
 
-                        Dim node As New FolderTreeNode(drivePath, isRoot:=True) With {
+                        Dim node As New FolderTreeNode(drivePath, isDrive:=True) With {
                         .DisplayName = displayName
                     }
 

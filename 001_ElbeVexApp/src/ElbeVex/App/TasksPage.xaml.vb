@@ -247,7 +247,7 @@ Partial Public Class TasksPage
             Return "Backup could not start because the selected job is unavailable."
         End If
 
-        If job.ProviderType = ProviderType.Local Then
+        If job.ProviderType = ProviderType.LocalNetwork Then
             Return String.Empty
         End If
 

@@ -61,7 +61,7 @@ Namespace ElbeVex.App
                 ' This checks the job's stored state, not only the checkbox. The page is valid
                 ' only with Automatic mode, a stored password and an exported recovery file.
                 Return _job.EnableBackupEncryption AndAlso
-                       _job.ArchiveEncryptionMode = BackupEncryptionMode.Automatic AndAlso
+                       _job.ArchiveEncryptionMode = BackupEncryptionMode.Aes256Zip AndAlso
                        Not String.IsNullOrWhiteSpace(_job.ArchivePasswordEncrypted) AndAlso
                        _job.RecoveryFileExported
             End If
@@ -80,7 +80,7 @@ Namespace ElbeVex.App
             If EnableCompressionCheckBox IsNot Nothing Then
                 ' An unset checkbox state counts as compressed, which matches the checkbox default
                 ' in the markup.
-                _job.CompressionMode = If(EnableCompressionCheckBox.IsChecked.GetValueOrDefault(True), BackupCompressionMode.ZipInstant, BackupCompressionMode.None)
+                _job.CompressionMode = If(EnableCompressionCheckBox.IsChecked.GetValueOrDefault(True), BackupCompressionMode.Zip, BackupCompressionMode.None)
             End If
 
             If EnableEncryptionCheckBox IsNot Nothing Then
@@ -167,8 +167,8 @@ Namespace ElbeVex.App
             If _job Is Nothing Then Return
             If Not _job.EnableBackupEncryption Then Return
 
-            If _job.ArchiveEncryptionMode <> BackupEncryptionMode.Automatic Then
-                _job.ArchiveEncryptionMode = BackupEncryptionMode.Automatic
+            If _job.ArchiveEncryptionMode <> BackupEncryptionMode.Aes256Zip Then
+                _job.ArchiveEncryptionMode = BackupEncryptionMode.Aes256Zip
             End If
 
             ' A password is generated only when none is stored, so reloading the page keeps an
@@ -213,7 +213,7 @@ Namespace ElbeVex.App
 
             If _job IsNot Nothing Then
                 If EnableCompressionCheckBox IsNot Nothing Then
-                    EnableCompressionCheckBox.IsChecked = (_job.CompressionMode = BackupCompressionMode.ZipInstant)
+                    EnableCompressionCheckBox.IsChecked = (_job.CompressionMode = BackupCompressionMode.Zip)
                 End If
 
                 EnableEncryptionCheckBox.IsChecked = _job.EnableBackupEncryption
@@ -242,7 +242,7 @@ Namespace ElbeVex.App
         Private Sub EnableCompressionCheckBox_Changed(sender As Object, e As RoutedEventArgs)
             If Not _isUiInitialized OrElse _job Is Nothing Then Return
 
-            _job.CompressionMode = If(EnableCompressionCheckBox.IsChecked.GetValueOrDefault(True), BackupCompressionMode.ZipInstant, BackupCompressionMode.None)
+            _job.CompressionMode = If(EnableCompressionCheckBox.IsChecked.GetValueOrDefault(True), BackupCompressionMode.Zip, BackupCompressionMode.None)
 
             ' Encryption depends on the ZIP archive. Turning compression off clears every
             ' encryption field and locks the encryption checkbox until compression is turned back
@@ -304,7 +304,7 @@ Namespace ElbeVex.App
                 _job.Name = JobName
                 _job.RetentionDays = RetentionDays
                 _job.EnableBackupEncryption = True
-                _job.CompressionMode = BackupCompressionMode.ZipInstant
+                _job.CompressionMode = BackupCompressionMode.Zip
                 EnsureArchivePasswordInitialized()
                 ' The export flag is reset before the dialog opens. If the user cancels or the
                 ' export throws, the flag stays false and the wizard cannot finish.

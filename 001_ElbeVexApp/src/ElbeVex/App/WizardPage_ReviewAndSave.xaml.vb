@@ -110,7 +110,7 @@ Partial Public Class WizardPage_ReviewAndSave
 
     Private Function BuildTargetSummaryText() As String
         ' Without a path, IsNetworkPath is ignored and the local label is shown.
-        If _job.ProviderType = ProviderType.LocalFolder Then
+        If _job.ProviderType = ProviderType.LocalNetwork Then
             If Not String.IsNullOrWhiteSpace(_job.LocalFolderPath) Then
                 Dim targetTypeLabel = If(_job.IsNetworkPath, "NAS / Network Path", "Local / External Storage")
                 Return $"{targetTypeLabel}{vbCrLf}Path: {_job.LocalFolderPath}"

@@ -15,7 +15,7 @@ Partial Public Class WizardPage_SelectBackupType
 
         ' Initialise the display to reflect the current value of job.ProviderType.
         ' Any provider other than LocalFolder is shown as Cloud.
-        If _job.ProviderType = ProviderType.LocalFolder Then
+        If _job.ProviderType = ProviderType.LocalNetwork Then
             ' Setting IsChecked raises BackupTypeRadio_Checked, which InitializeComponent has
             ' already wired.
             LocalBackupRadio.IsChecked = True
@@ -40,10 +40,10 @@ Partial Public Class WizardPage_SelectBackupType
         ' IsChecked is nullable, hence the explicit comparison with True.
         If LocalBackupRadio.IsChecked = True Then
             ' Store LocalFolder so the wizard knows which choice needs a destination path.
-            _job.ProviderType = ProviderType.LocalFolder
+            _job.ProviderType = ProviderType.LocalNetwork
         Else
             ' Cloud is selected. Reset LocalFolder to Google Drive as a safe default.
-            If _job.ProviderType = ProviderType.LocalFolder Then
+            If _job.ProviderType = ProviderType.LocalNetwork Then
                 ' Only LocalFolder is replaced, so an existing cloud provider such as OneDrive
                 ' survives revisiting this page.
                 _job.ProviderType = ProviderType.GoogleDrive

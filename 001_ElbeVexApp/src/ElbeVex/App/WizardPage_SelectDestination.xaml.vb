@@ -68,7 +68,7 @@ Partial Public Class WizardPage_SelectDestination
     Public Function IsValid() As Boolean Implements IWizardPage.IsValid
         ' A local destination needs only the path stored on the job. _selectedFolder is not
         ' checked here.
-        If _selectedProvider = ProviderType.LocalFolder Then
+        If _selectedProvider = ProviderType.LocalNetwork Then
             Return _job IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(_job.LocalFolderPath)
         End If
 
@@ -107,7 +107,7 @@ Partial Public Class WizardPage_SelectDestination
 
         ' Local mode blanks every cloud field. Cloud mode writes only the folder fields, because
         ' the account Id is kept current by the dropdown handlers.
-        If _selectedProvider = ProviderType.LocalFolder Then
+        If _selectedProvider = ProviderType.LocalNetwork Then
             _job.DestinationFolderId = String.Empty
             _job.DestinationFolderPath = String.Empty
             _job.CloudAccountId = String.Empty
@@ -149,7 +149,7 @@ Partial Public Class WizardPage_SelectDestination
         ' job it stays GoogleDrive. LocalFolder is only ever entered here, because
         ' Provider_Checked maps every tag to a cloud provider.
         _selectedProvider = ExistingProvider
-        If _selectedProvider = ProviderType.LocalFolder Then
+        If _selectedProvider = ProviderType.LocalNetwork Then
             InitializeLocalMode()
         Else
             InitializeCloudMode()
@@ -379,7 +379,7 @@ Partial Public Class WizardPage_SelectDestination
     ''' </summary>
     Private Sub UpdateCreateFolderAvailability()
         ' Local backup can always browse for a local folder
-        If _selectedProvider = ProviderType.LocalFolder Then
+        If _selectedProvider = ProviderType.LocalNetwork Then
             CreateFolderButton.IsEnabled = True
             Return
         End If
@@ -772,7 +772,7 @@ Partial Public Class WizardPage_SelectDestination
     Private Async Sub CreateFolderButton_Click(sender As Object, e As RoutedEventArgs)
         ' BrowseLocalButton shares this handler with CreateFolderButton, so the mode decides which
         ' picker opens. Both branches catch their own exceptions, so none escapes this Async Sub.
-        If _selectedProvider = ProviderType.LocalFolder Then
+        If _selectedProvider = ProviderType.LocalNetwork Then
             SelectLocalDestinationFolder()
             Return
         End If
@@ -864,7 +864,7 @@ Partial Public Class WizardPage_SelectDestination
         Finally
             ' In local mode the button is always re-enabled. In cloud mode it depends on whether
             ' an account is selected.
-            If _selectedProvider = ProviderType.LocalFolder Then
+            If _selectedProvider = ProviderType.LocalNetwork Then
                 CreateFolderButton.IsEnabled = True
             Else
                 UpdateCreateFolderAvailability()

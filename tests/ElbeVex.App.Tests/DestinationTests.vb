@@ -1,0 +1,38 @@
+Imports System.IO
+Imports ElbeVex.App.ElbeVex.App
+Imports ElbeVex.Core
+Imports Xunit
+
+Public Class DestinationTests
+
+    <Fact>
+    Public Sub Populate_NetworkShare_ClearsEarlierDriveMetadata()
+        Dim job As New BackupJob With {
+            .IsRemovableDestination = True, .LocalOriginalDriveRoot = "E:\", .LocalRelativePath = "Backups",
+            .LocalDeviceHardwareId = "USB\VID_0781", .LocalVolumeSerial = "1A2B3C4D", .LocalVolumeLabel = "Stick"}
+
+        LocalDestinationMetadataHelper.Populate(job, "\\NAS01\Backups")
+
+        Assert.False(job.IsRemovableDestination)
+        Assert.All({job.LocalOriginalDriveRoot, job.LocalRelativePath, job.LocalDeviceHardwareId, job.LocalVolumeSerial, job.LocalVolumeLabel},
+                   Sub(value) Assert.Equal(String.Empty, value))
+    End Sub
+
+    <Fact>
+    Public Async Function GetRootFolders_RefusesAccountsThatAreNotReadyOneDriveAccounts() As Task
+        Dim accountsFile = Path.Combine(Path.GetTempPath(), $"elbevex-app-tests-{Guid.NewGuid():N}.json")
+        Try
+            Dim repository As New CloudAccountRepository(accountsFile)
+            repository.AddOrUpdateAccount(New CloudAccount With {.AccountId = "google1", .ProviderType = ProviderType.GoogleDrive, .IsActive = True})
+            repository.AddOrUpdateAccount(New CloudAccount With {.AccountId = "onedrive1", .ProviderType = ProviderType.OneDrive, .IsActive = False})
+            Dim service As New CloudDestinationWorkflowService(New BackupPipeClient(), repository)
+
+            Assert.Contains("select a OneDrive account", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() service.GetRootFoldersAsync(""))).Message)
+            Assert.Contains("could not be found", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() service.GetRootFoldersAsync("missing"))).Message)
+            Assert.Contains("not a OneDrive account", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() service.GetRootFoldersAsync("google1"))).Message)
+            Assert.Contains("inactive", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() service.GetRootFoldersAsync("onedrive1"))).Message)
+        Finally
+            File.Delete(accountsFile)
+        End Try
+    End Function
+End Class
