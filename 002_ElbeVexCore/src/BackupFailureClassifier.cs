@@ -73,7 +73,10 @@ namespace ElbeVex.Core
                 case PathTooLongException:
                     return BackupFailureCategory.PathTooLong;
                 case UnauthorizedAccessException:
-                    return AccessDenied(ex.Message, localFolderPath);
+                    // The cloud session factories report a missing or unrefreshable sign-in this way.
+                    return IsSignInText(ex.Message.ToLowerInvariant())
+                        ? BackupFailureCategory.AuthenticationRequired
+                        : AccessDenied(ex.Message, localFolderPath);
                 case DirectoryNotFoundException:
                 case FileNotFoundException:
                 case DriveNotFoundException:
@@ -174,8 +177,12 @@ namespace ElbeVex.Core
             if (text.Contains("too long"))
                 return BackupFailureCategory.PathTooLong;
 
+            if (text.Contains("rate limit") || text.Contains("ratelimit") || text.Contains("too many requests")
+                || text.Contains("activitylimitreached") || text.Contains("limiting requests"))
+                return BackupFailureCategory.RateLimited;
+
             if (text.Contains("cloud storage") || text.Contains("storagequotaexceeded") || text.Contains("quotalimitreached")
-                || text.Contains("insufficient storage") || text.Contains("insufficientstorage")
+                || text.Contains("insufficient storage") || text.Contains("insufficient space") || text.Contains("insufficientstorage")
                 || (text.Contains("quota") && provider != ProviderType.LocalNetwork))
                 return BackupFailureCategory.CloudStorageFull;
 
@@ -183,13 +190,7 @@ namespace ElbeVex.Core
                 || text.Contains("drive is full") || text.Contains("disk full") || text.Contains("quota"))
                 return BackupFailureCategory.DestinationStorageFull;
 
-            if (text.Contains("rate limit") || text.Contains("ratelimit") || text.Contains("too many requests")
-                || text.Contains("activitylimitreached") || text.Contains("limiting requests"))
-                return BackupFailureCategory.RateLimited;
-
-            if (text.Contains("invalid_grant") || text.Contains("expired or revoked") || text.Contains("unauthorized")
-                || text.Contains("invalidauthenticationtoken") || text.Contains("sign-in") || text.Contains("sign in")
-                || text.Contains("re-link") || text.Contains("authentication") || text.Contains("no linked cloud account"))
+            if (IsSignInText(text))
                 return BackupFailureCategory.AuthenticationRequired;
 
             if ((text.Contains("access") && text.Contains("denied")) || text.Contains("permission"))
@@ -218,6 +219,14 @@ namespace ElbeVex.Core
                 return BackupFailureCategory.CompressionFailed;
 
             return BackupFailureCategory.Unknown;
+        }
+
+        private static bool IsSignInText(string text)
+        {
+            return text.Contains("invalid_grant") || text.Contains("expired or revoked") || text.Contains("unauthorized")
+                || text.Contains("invalidauthenticationtoken") || text.Contains("sign-in") || text.Contains("sign in")
+                || text.Contains("re-link") || text.Contains("authentication") || text.Contains("token")
+                || text.Contains("no linked cloud account");
         }
 
         private static BackupFailureCategory AccessDenied(string message, string? localFolderPath)

@@ -21,6 +21,7 @@ namespace ElbeVex.Tests
             { new HttpRequestException("No such host is known.", new SocketException((int)SocketError.HostNotFound)), BackupFailureCategory.NetworkUnavailable },
             { new TaskCanceledException("Request timed out.", new TimeoutException()), BackupFailureCategory.NetworkUnavailable },
             { new Exception("Upload failed.", new HttpRequestException("Unauthorized", null, HttpStatusCode.Unauthorized)), BackupFailureCategory.AuthenticationRequired },
+            { new UnauthorizedAccessException("No Google token is stored for account 'a@x.test'. Please sign in to Google Drive again."), BackupFailureCategory.AuthenticationRequired },
             { new OperationCanceledException(), BackupFailureCategory.Cancelled },
         };
 
@@ -60,7 +61,7 @@ namespace ElbeVex.Tests
             BackupFailureCategory.SourceAccessDenied => "Access to a source file was denied.",
             BackupFailureCategory.NasCredentialsInvalid => "NAS destination credentials are incomplete. Username is required when 'Use NAS Credentials' is enabled.",
             BackupFailureCategory.NasCredentialConflict => "Windows already has an active network session to '\\\\nas\\share' using different credentials.",
-            BackupFailureCategory.RateLimited => "Too Many Requests [userRateLimitExceeded]",
+            BackupFailureCategory.RateLimited => "User Rate Limit Exceeded. Rate of requests for user exceed configured project quota.",
             BackupFailureCategory.EncryptionConfiguration => "Encrypted backup could not start because the archive password was not provided by the application.",
             BackupFailureCategory.CompressionFailed => "Zip entry could not be written.",
             BackupFailureCategory.PathTooLong => "The specified path, file name, or both are too long.",

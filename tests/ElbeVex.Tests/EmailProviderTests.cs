@@ -4,6 +4,7 @@ using Xunit;
 
 namespace ElbeVex.Tests
 {
+    [Collection("ServiceHost")]
     public class EmailProviderTests
     {
         [Fact]
@@ -11,6 +12,7 @@ namespace ElbeVex.Tests
         {
             var folder = Path.Combine(Path.GetTempPath(), "elbevex-smtp-" + Guid.NewGuid().ToString("N"));
             using var sink = SmtpSink.Start(0, folder);
+            var saved = new[] { "ELBEVEX_SMTP_HOST", "ELBEVEX_SMTP_PORT", "ELBEVEX_SMTP_TO" }.ToDictionary(n => n, Environment.GetEnvironmentVariable);
             Environment.SetEnvironmentVariable("ELBEVEX_SMTP_HOST", "127.0.0.1");
             Environment.SetEnvironmentVariable("ELBEVEX_SMTP_PORT", sink.Port.ToString());
             Environment.SetEnvironmentVariable("ELBEVEX_SMTP_TO", "support@test.invalid");
@@ -31,9 +33,8 @@ namespace ElbeVex.Tests
             }
             finally
             {
-                Environment.SetEnvironmentVariable("ELBEVEX_SMTP_HOST", null);
-                Environment.SetEnvironmentVariable("ELBEVEX_SMTP_PORT", null);
-                Environment.SetEnvironmentVariable("ELBEVEX_SMTP_TO", null);
+                foreach (var (name, value) in saved)
+                    Environment.SetEnvironmentVariable(name, value);
                 Directory.Delete(folder, true);
             }
         }
