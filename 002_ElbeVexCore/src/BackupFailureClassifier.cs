@@ -215,6 +215,10 @@ namespace ElbeVex.Core
             if (text.Contains("retention"))
                 return BackupFailureCategory.RetentionIssue;
 
+            // Staging reports sources it could not copy (missing or unreadable) before any archive exists.
+            if (text.Contains("source item"))
+                return BackupFailureCategory.SourceMissing;
+
             if (text.Contains("zip") || text.Contains("archive") || text.Contains("compress"))
                 return BackupFailureCategory.CompressionFailed;
 

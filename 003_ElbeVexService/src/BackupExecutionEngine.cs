@@ -64,7 +64,7 @@ namespace ElbeVex.Service
             var effectiveZipMode = job.CompressionMode == BackupCompressionMode.Zip;
             var useEncryptedZip = effectiveZipMode &&
                                   enableBackupEncryption &&
-                                  archiveEncryptionMode == BackupEncryptionMode.StrongAes256;
+                                  archiveEncryptionMode == BackupEncryptionMode.Aes256Zip;
             var progressOrchestrator = new BackupProgressOrchestrator(job.JobId, publishProgress);
 
             if (useEncryptedZip && string.IsNullOrWhiteSpace(archivePassword))
@@ -124,7 +124,7 @@ namespace ElbeVex.Service
             sessionLogger.SetCompressionMode(job.CompressionMode == BackupCompressionMode.Zip);
 
             ICloudStorageService? cloud = null;
-            if (job.ProviderType == ProviderType.Local)
+            if (job.ProviderType == ProviderType.LocalNetwork)
             {
                 if (string.IsNullOrWhiteSpace(job.LocalFolderPath))
                 {
@@ -184,7 +184,7 @@ namespace ElbeVex.Service
                 var readiness = await WaitForCloudReadinessAsync(cloud, job, cancellationToken);
                 if (!readiness.IsReady)
                 {
-                    var isAuthFailure = readiness.FailureInfo.Category == BackupFailureCategory.AuthenticationExpired;
+                    var isAuthFailure = readiness.FailureInfo.Category == BackupFailureCategory.AuthenticationRequired;
                     var terminalStatus = isAuthFailure ? "Failed" : "Deferred";
                     var terminalPhase = isAuthFailure ? "FAILED_PREFLIGHT" : "DEFERRED_PREFLIGHT";
                     var recordAsFailure = isAuthFailure;
@@ -271,7 +271,7 @@ namespace ElbeVex.Service
                     await _stagingCleanupService.CleanupRunAsync(cleanupContext, CancellationToken.None);
                 Directory.CreateDirectory(dataPath);
 
-                var requiresLocalVss = job.SourcePaths.Any(IsLocalVolumePath);
+                var requiresLocalVss = OperatingSystem.IsWindows() && job.SourcePaths.Any(IsLocalVolumePath);
 
                 if (requiresLocalVss)
                 {
@@ -433,10 +433,10 @@ namespace ElbeVex.Service
 
                 updateJobStatus?.Invoke(jobId, "Transferring...", null, null, false, 60, -1);
                 progressOrchestrator.ReportUploadStarted(
-                    job.ProviderType == ProviderType.Local ? "Copying backup to destination" : "Uploading backup to cloud",
+                    job.ProviderType == ProviderType.LocalNetwork ? "Copying backup to destination" : "Uploading backup to cloud",
                     finalTransferSize,
                     sourceSizeAccumulated);
-                if (job.ProviderType == ProviderType.Local)
+                if (job.ProviderType == ProviderType.LocalNetwork)
                 {
                     retentionResult = await _transferService.ExecuteLocalTransferAsync(
                         job,
@@ -462,9 +462,9 @@ namespace ElbeVex.Service
                 }
 
                 cancellationToken.ThrowIfCancellationRequested();
-                progressOrchestrator.ReportUploadCompleted(finalTransferSize, sourceSizeAccumulated, job.ProviderType == ProviderType.Local ? "Transfer completed" : "Upload completed");
+                progressOrchestrator.ReportUploadCompleted(finalTransferSize, sourceSizeAccumulated, job.ProviderType == ProviderType.LocalNetwork ? "Transfer completed" : "Upload completed");
 
-                sessionLogger.MarkDestinationTransferSuccessful(job.ProviderType == ProviderType.Local);
+                sessionLogger.MarkDestinationTransferSuccessful(job.ProviderType == ProviderType.LocalNetwork);
                 if (retentionResult != null)
                 {
                     sessionLogger.LogRetentionResult(retentionResult);
@@ -786,7 +786,7 @@ namespace ElbeVex.Service
                 lastException = cloud.LastReadinessException;
                 lastFailureInfo = ClassifyCloudReadinessFailure(lastException, job);
 
-                if (lastFailureInfo.Category != BackupFailureCategory.ConnectivityFailure)
+                if (lastFailureInfo.Category != BackupFailureCategory.NetworkUnavailable)
                 {
                     break;
                 }
@@ -829,8 +829,8 @@ namespace ElbeVex.Service
         {
             return failureInfo.Category switch
             {
-                BackupFailureCategory.AuthenticationExpired => failureInfo.UserMessage + " Backup could not start.",
-                BackupFailureCategory.ConnectivityFailure => failureInfo.UserMessage + " The backup has been deferred and can be run again after connectivity is restored.",
+                BackupFailureCategory.AuthenticationRequired => failureInfo.UserMessage + " Backup could not start.",
+                BackupFailureCategory.NetworkUnavailable => failureInfo.UserMessage + " The backup has been deferred and can be run again after connectivity is restored.",
                 _ => failureInfo.UserMessage + " Backup could not start."
             };
         }
@@ -898,7 +898,7 @@ namespace ElbeVex.Service
 
         private static string ResolveProviderLabel(BackupJob job)
         {
-            if (job.ProviderType == ProviderType.Local)
+            if (job.ProviderType == ProviderType.LocalNetwork)
                 return job.IsNetworkPath ? "Network / NAS" : "Local / External Storage";
 
             return job.ProviderType.ToString();
@@ -906,7 +906,7 @@ namespace ElbeVex.Service
 
         private static string BuildDestinationSummary(BackupJob job)
         {
-            if (job.ProviderType == ProviderType.Local)
+            if (job.ProviderType == ProviderType.LocalNetwork)
                 return string.IsNullOrWhiteSpace(job.LocalFolderPath) ? "Not configured" : job.LocalFolderPath;
 
             var destination = string.IsNullOrWhiteSpace(job.DestinationFolderPath)

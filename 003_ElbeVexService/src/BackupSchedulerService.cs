@@ -65,7 +65,7 @@ namespace ElbeVex.Service
                         _logger.LogInformation("🌐 Cloud reachability restored. Triggering recovery pulse.");
                         _wasNetworkDown = false;
                     }
-                    else if (!isAnyCloudReachable && enabledJobs.Any(j => j.ProviderType != ProviderType.Local))
+                    else if (!isAnyCloudReachable && enabledJobs.Any(j => j.ProviderType != ProviderType.LocalNetwork))
                     {
                         _wasNetworkDown = true;
                     }
@@ -209,7 +209,7 @@ namespace ElbeVex.Service
 
         private async Task<bool> IsAnyCloudReachableAsync(List<BackupJob> enabledJobs)
         {
-            var cloudJobs = enabledJobs.Where(j => j.ProviderType != ProviderType.Local).ToList();
+            var cloudJobs = enabledJobs.Where(j => j.ProviderType != ProviderType.LocalNetwork).ToList();
             if (!cloudJobs.Any()) return false;
 
             foreach (var job in cloudJobs)
@@ -225,7 +225,7 @@ namespace ElbeVex.Service
 
         private async Task<bool> CheckProviderReadiness(BackupJob job)
         {
-            if (job.ProviderType == ProviderType.Local) return true;
+            if (job.ProviderType == ProviderType.LocalNetwork) return true;
 
             try
             {

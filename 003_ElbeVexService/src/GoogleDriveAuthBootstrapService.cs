@@ -85,7 +85,7 @@ namespace ElbeVex.Service
                 if (string.IsNullOrWhiteSpace(email))
                     email = "Unknown Account";
 
-                var existingGoogleAccounts = _cloudAccountRepository.GetActiveAccountsByProvider(ProviderType.Google);
+                var existingGoogleAccounts = _cloudAccountRepository.GetActiveAccountsByProvider(ProviderType.GoogleDrive);
 
                 var existingAccount = existingGoogleAccounts.FirstOrDefault(a =>
                     !string.IsNullOrWhiteSpace(a.Email) &&
@@ -103,7 +103,7 @@ namespace ElbeVex.Service
                     if (string.IsNullOrWhiteSpace(finalAccount.CredentialKey))
                         finalAccount.CredentialKey = BuildCredentialKey(finalAccount.AccountId);
 
-                    finalAccount.ProviderType = ProviderType.Google;
+                    finalAccount.ProviderType = ProviderType.GoogleDrive;
                     finalAccount.Email = email;
                     finalAccount.IsActive = true;
                 }
@@ -114,7 +114,7 @@ namespace ElbeVex.Service
                     finalAccount = new CloudAccount
                     {
                         AccountId = newAccountId,
-                        ProviderType = ProviderType.Google,
+                        ProviderType = ProviderType.GoogleDrive,
                         Email = email,
                         IsActive = true,
                         TokenFolderName = BuildTokenFolderName(newAccountId),
@@ -162,7 +162,8 @@ namespace ElbeVex.Service
             using var driveService = new DriveService(new BaseClientService.Initializer
             {
                 HttpClientInitializer = credential,
-                ApplicationName = "ElbeVex"
+                ApplicationName = "ElbeVex",
+                BaseUri = GoogleOAuthFlowFactory.DriveBaseUri
             });
 
             var request = driveService.About.Get();

@@ -90,7 +90,7 @@ namespace ElbeVex.Service
                 {
                     return HasUsableOfflineEntitlementForBackup()
                         ? BackupLicenseValidationStatus.Valid
-                        : BackupLicenseValidationStatus.TemporarilyUnavailable;
+                        : BackupLicenseValidationStatus.ValidationUnavailable;
                 }
             }
 

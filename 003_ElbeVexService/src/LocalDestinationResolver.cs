@@ -24,7 +24,7 @@ namespace ElbeVex.Service
                 return Fail("Backup job is null.");
             }
 
-            if (job.ProviderType != ProviderType.Local)
+            if (job.ProviderType != ProviderType.LocalNetwork)
             {
                 return Success(job.LocalFolderPath, "STATIC_NON_LOCAL_PROVIDER", "Non-local provider path passthrough.");
             }

@@ -29,10 +29,10 @@ namespace ElbeVex.Service
 
         public NetworkConnectionScope(
             string targetPath,
-            bool useCredentials,
-            string username,
-            string password,
-            string domain)
+            bool enableCredentials,
+            string? username = null,
+            string? password = null,
+            string? domain = null)
         {
             _targetPath = (targetPath ?? string.Empty).Trim();
             _isUncPath = IsUnc(_targetPath);
@@ -45,7 +45,7 @@ namespace ElbeVex.Service
                 return;
             }
 
-            if (!useCredentials)
+            if (!enableCredentials)
             {
                 _attemptedConnection = false;
                 _connected = false;

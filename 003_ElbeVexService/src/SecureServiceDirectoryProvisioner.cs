@@ -21,6 +21,12 @@ public static class SecureServiceDirectoryProvisioner
             throw new ArgumentNullException(nameof(logger));
         }
 
+        if (!OperatingSystem.IsWindows())
+        {
+            Directory.CreateDirectory(path);
+            return;
+        }
+
         if (Directory.Exists(path))
         {
             EnsureFolderPermissions(path, logger, resourceDescription);

@@ -17,6 +17,7 @@ namespace ElbeVex.Tests
             { new IOException("No space left on device : '/mnt/backup/run1/a.zip'", 28), BackupFailureCategory.DestinationStorageFull },
             { new PathTooLongException(), BackupFailureCategory.PathTooLong },
             { new DirectoryNotFoundException("Source directory not found: /home/u/docs"), BackupFailureCategory.SourceMissing },
+            { new IOException("Backup staging could not copy 1 source item(s). The backup was stopped to avoid creating an incomplete archive."), BackupFailureCategory.SourceMissing },
             { new DirectoryNotFoundException("Could not find a part of the path '/mnt/backup/run1'."), BackupFailureCategory.DestinationUnavailable },
             { new HttpRequestException("No such host is known.", new SocketException((int)SocketError.HostNotFound)), BackupFailureCategory.NetworkUnavailable },
             { new TaskCanceledException("Request timed out.", new TimeoutException()), BackupFailureCategory.NetworkUnavailable },

@@ -1,0 +1,238 @@
+using ElbeVex.Core;
+using ElbeVex.Service;
+using ICSharpCode.SharpZipLib.Zip;
+using Microsoft.Extensions.DependencyInjection;
+using Xunit;
+
+namespace ElbeVex.Tests
+{
+    /// <summary>The Service's classes joined as Program.cs registers them, on the real data folder.</summary>
+    internal sealed class ServiceEngineHost : IDisposable
+    {
+        public static readonly string DataFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "ElbeVex");
+        public readonly string WorkFolder = Path.Combine(Path.GetTempPath(), "elbevex-svc-" + Guid.NewGuid().ToString("N"));
+        public readonly ServiceProvider Provider;
+
+        public ServiceEngineHost(int trialStartedDaysAgo = 0)
+        {
+            // Failure reports go by mail: point them at this machine, where nothing listens on port 9.
+            Environment.SetEnvironmentVariable("ELBEVEX_SMTP_HOST", "127.0.0.1");
+            Environment.SetEnvironmentVariable("ELBEVEX_SMTP_PORT", "9");
+            Directory.CreateDirectory(DataFolder);
+            Directory.CreateDirectory(WorkFolder);
+            File.Delete(Path.Combine(DataFolder, "license.key"));
+            // As the App's LicenseService.StartTrial writes it.
+            File.WriteAllText(Path.Combine(DataFolder, "trial.details"), DateTime.Now.AddDays(-trialStartedDaysAgo).ToString("yyyy-MM-dd"));
+
+            var services = new ServiceCollection();
+            services.AddLogging();
+            services.AddSingleton(new JobRepository(Path.Combine(DataFolder, "jobs.json")));
+            services.AddSingleton(new LicenseService(Path.Combine(DataFolder, "license.key"), Path.Combine(DataFolder, "license.details"), Path.Combine(DataFolder, "trial.details")));
+            services.AddSingleton<StagingService>();
+            services.AddSingleton<VssSnapshotService>();
+            services.AddSingleton<StagingCleanupService>();
+            services.AddSingleton<CompressionService>();
+            services.AddSingleton<TransferRetryPolicy>();
+            services.AddSingleton<BackupTransferService>();
+            services.AddSingleton<BackupExecutionEngine>();
+            services.AddSingleton<Func<ProviderType, string, ICloudStorageService>>(_ => (p, id) => throw new NotSupportedException());
+            services.AddSingleton<BackupOrchestrator>();
+            services.AddSingleton<BackupSchedulerService>();
+            Provider = services.BuildServiceProvider();
+        }
+
+        public BackupOrchestrator Orchestrator => Provider.GetRequiredService<BackupOrchestrator>();
+        public JobRepository Jobs => Provider.GetRequiredService<JobRepository>();
+        public string StagingRoot => Provider.GetRequiredService<StagingCleanupService>().StagingRoot;
+
+        public string Dest => Path.Combine(WorkFolder, "dest");
+
+        public string MakeFolder(string relative, params string[] files)
+        {
+            var folder = Path.Combine(WorkFolder, relative);
+            Directory.CreateDirectory(folder);
+            foreach (var file in files)
+                File.WriteAllText(Path.Combine(folder, file), "content of " + relative + "/" + file);
+            return folder;
+        }
+
+        public BackupJob AddJob(string name, params string[] sources)
+        {
+            var job = new BackupJob
+            {
+                JobId = Guid.NewGuid(), Name = name, Status = "Idle", IsEnabled = true, ProviderType = ProviderType.LocalNetwork,
+                LocalFolderPath = Dest, SourcePaths = sources.ToList(), CompressionMode = BackupCompressionMode.None, RetentionDays = 7
+            };
+            Jobs.SaveJobs(new List<BackupJob> { job });
+            return job;
+        }
+
+        public async Task<JobCompletedEvent> RunAsync(BackupJob job, string? password = null)
+        {
+            await Orchestrator.ExecuteJobById(job.JobId.ToString(), null, password != null,
+                password != null ? BackupEncryptionMode.Aes256Zip : BackupEncryptionMode.None, password);
+            Assert.True(Orchestrator.TryReadNextCompletion(out var completion));
+            return completion;
+        }
+
+        public BackupJob Stored(BackupJob job) => Jobs.LoadJobs().Single(j => j.JobId == job.JobId);
+
+        public string SessionLogOf(BackupJob job) => File.ReadAllText(Directory.GetFiles(JobSessionLogger.SessionDirectory, "*_" + job.Name + ".txt").Single());
+
+        public void Dispose()
+        {
+            Provider.Dispose();
+            File.WriteAllText(Path.Combine(DataFolder, "trial.details"), DateTime.Now.ToString("yyyy-MM-dd"));
+            Directory.Delete(WorkFolder, true);
+        }
+    }
+
+    [Collection("ServiceHost")]
+    public class ServiceEngineTests
+    {
+        private static string UniqueName(string prefix) => prefix + "-" + Guid.NewGuid().ToString("N")[..8];
+
+        [Theory]
+        [InlineData(BackupCompressionMode.None, null)]
+        [InlineData(BackupCompressionMode.Zip, null)]
+        [InlineData(BackupCompressionMode.Zip, "S3cret-pass")]
+        public async Task LocalJobWithTwoFoldersAndAFileLandsAtTheDestination(BackupCompressionMode mode, string? password)
+        {
+            using var host = new ServiceEngineHost();
+            var job = host.AddJob(UniqueName("Local"), host.MakeFolder("Docs", "a.txt", "b.txt"), host.MakeFolder("Pics", "p.txt"),
+                Path.Combine(host.MakeFolder("single", "notes.txt"), "notes.txt"));
+            job.CompressionMode = mode;
+            host.Jobs.AddOrUpdateJob(job);
+
+            var completion = await host.RunAsync(job, password);
+
+            Assert.True(completion.IsSuccess, completion.ErrorMessage);
+            var stored = host.Stored(job);
+            Assert.Equal("Success", stored.Status);
+            Assert.NotNull(stored.LastRunTime);
+            var expected = new[] { "Docs/a.txt", "Docs/b.txt", "Pics/p.txt", "notes.txt" };
+            if (mode == BackupCompressionMode.None)
+            {
+                var runFolder = Directory.GetDirectories(host.Dest).Single();
+                Assert.EndsWith("_" + job.Name, runFolder);
+                Assert.Equal(expected, Directory.GetFiles(runFolder, "*", SearchOption.AllDirectories)
+                    .Select(f => Path.GetRelativePath(runFolder, f).Replace('\\', '/')).Order(StringComparer.Ordinal));
+                Assert.Equal("content of Docs/a.txt", File.ReadAllText(Path.Combine(runFolder, "Docs", "a.txt")));
+            }
+            else
+            {
+                using var zip = new ZipFile(Directory.GetFiles(host.Dest, "*_" + job.Name + ".zip").Single()) { Password = password };
+                var entries = zip.Cast<ZipEntry>().Where(e => e.IsFile).ToList();
+                Assert.Equal(expected, entries.Select(e => e.Name.Replace('\\', '/')).Order(StringComparer.Ordinal));
+                Assert.All(entries, e => Assert.Equal(password != null ? 256 : 0, e.AESKeySize));
+                using var reader = new StreamReader(zip.GetInputStream(entries.Single(e => e.Name.EndsWith("notes.txt"))));
+                Assert.Equal("content of single/notes.txt", reader.ReadToEnd());
+            }
+
+            // The App's run window recognises success only by this live-log message.
+            var events = new List<JobProgressEvent>();
+            while (host.Orchestrator.TryReadNextProgress(out var e)) events.Add(e);
+            Assert.Equal(("Completed", 100, "Backup completed successfully"), (events[^1].Phase, events[^1].Percent, events[^1].Message));
+            Assert.Contains("Result: COMPLETED", host.SessionLogOf(job));
+            Assert.Empty(Directory.GetDirectories(host.StagingRoot, job.JobId + "_*"));
+        }
+
+        [Fact]
+        public async Task CancelDuringStagingEndsCancelledAndCleansStaging()
+        {
+            using var host = new ServiceEngineHost();
+            var source = host.MakeFolder("big");
+            using (var big = File.Create(Path.Combine(source, "big.bin"))) big.SetLength(256L * 1024 * 1024);
+            var job = host.AddJob(UniqueName("Cancel"), source);
+
+            var run = host.Orchestrator.ExecuteJobById(job.JobId.ToString());
+            while ((await host.Orchestrator.WaitForNextProgressAsync(CancellationToken.None)).Phase != "Staging") { }
+            Assert.True(host.Orchestrator.CancelJob(job.JobId.ToString()));
+            await run;
+
+            Assert.True(host.Orchestrator.TryReadNextCompletion(out var completion));
+            Assert.True(completion.IsCancelled);
+            Assert.Equal("Cancelled", host.Stored(job).Status);
+            Assert.Empty(Directory.GetDirectories(host.StagingRoot, job.JobId + "_*"));
+            Assert.False(Directory.Exists(host.Dest) && Directory.EnumerateFileSystemEntries(host.Dest).Any());
+        }
+
+        [Fact]
+        public async Task TrialPastSevenDaysStopsTheRunAsLicenseExpired()
+        {
+            // A trial started today lets runs through (every other test here runs on one).
+            using var host = new ServiceEngineHost(trialStartedDaysAgo: 8);
+            var job = host.AddJob(UniqueName("Licence"), host.MakeFolder("Docs", "a.txt"));
+
+            var completion = await host.RunAsync(job);
+
+            Assert.Equal("License Expired", completion.ErrorMessage);
+            Assert.Equal("License Expired", host.Stored(job).Status);
+            Assert.False(Directory.Exists(host.Dest));
+        }
+
+        [Fact]
+        public async Task MissingSourceFailsWithClassifiedMessageAndMissingDestinationFailsInPreflight()
+        {
+            using var host = new ServiceEngineHost();
+            var missing = Path.Combine(host.WorkFolder, "gone");
+            var job = host.AddJob(UniqueName("Missing"), host.MakeFolder("Docs", "a.txt"), missing);
+
+            var completion = await host.RunAsync(job);
+
+            var stored = host.Stored(job);
+            Assert.Equal("Failed", stored.Status);
+            Assert.Equal(completion.ErrorMessage, stored.LastErrorMessage);
+            Assert.Equal(BackupFailureClassifier.ClassifyMessage(stored.LastErrorMessage).UserMessage, stored.LastErrorMessage);
+            Assert.Contains($"FAILED: {missing} - Source path not found.", host.SessionLogOf(job));
+            Assert.False(Directory.Exists(host.Dest));
+
+            var noDestination = host.AddJob(UniqueName("NoDest"), host.MakeFolder("Docs", "a.txt"));
+            noDestination.LocalFolderPath = "";
+            host.Jobs.AddOrUpdateJob(noDestination);
+            completion = await host.RunAsync(noDestination);
+            Assert.Equal("Local destination folder path is not configured.", completion.ErrorMessage);
+            Assert.Contains("STEP: FAILED_PREFLIGHT", host.SessionLogOf(noDestination));
+            Assert.Empty(Directory.GetDirectories(host.StagingRoot, noDestination.JobId + "_*"));
+        }
+
+        [Fact]
+        public async Task RetentionRemovesOnlyThisJobsExpiredRuns()
+        {
+            using var host = new ServiceEngineHost();
+            var job = host.AddJob(UniqueName("Keep"), host.MakeFolder("Docs", "a.txt"));
+            string Entry(int daysAgo, string name) => Path.Combine(host.Dest, $"{DateTime.Now.AddDays(-daysAgo):yyyy-MM-dd_HH-mm-ss}_{name}");
+            var old = Directory.CreateDirectory(Entry(10, job.Name)).FullName;
+            var oldZip = Entry(9, job.Name) + ".zip";
+            File.WriteAllText(oldZip, "zip");
+            var recent = Directory.CreateDirectory(Entry(2, job.Name)).FullName;
+            var otherJob = Directory.CreateDirectory(Entry(10, "Other")).FullName;
+
+            Assert.True((await host.RunAsync(job)).IsSuccess);
+
+            Assert.False(Directory.Exists(old));
+            Assert.False(File.Exists(oldZip));
+            Assert.True(Directory.Exists(recent));
+            Assert.True(Directory.Exists(otherJob));
+            Assert.Equal(3, Directory.GetDirectories(host.Dest).Length);
+            Assert.Contains("scanned 4, deleted 2, failed 0, skipped 2", host.SessionLogOf(job));
+        }
+
+        [Fact]
+        public async Task SourcesWithTheSameNameGetDistinctStagingNames()
+        {
+            using var host = new ServiceEngineHost();
+            var job = host.AddJob(UniqueName("Clash"),
+                host.MakeFolder("a/Docs", "1.txt"), host.MakeFolder("b/Docs", "2.txt"),
+                Path.Combine(host.MakeFolder("a", "notes.txt"), "notes.txt"), Path.Combine(host.MakeFolder("b", "notes.txt"), "notes.txt"));
+
+            Assert.True((await host.RunAsync(job)).IsSuccess);
+
+            var runFolder = Directory.GetDirectories(host.Dest).Single();
+            Assert.True(File.Exists(Path.Combine(runFolder, "Docs", "1.txt")));
+            Assert.True(File.Exists(Path.Combine(runFolder, "Docs_b", "2.txt")));
+            Assert.Equal("content of a/notes.txt", File.ReadAllText(Path.Combine(runFolder, "notes.txt")));
+            Assert.Equal("content of b/notes.txt", File.ReadAllText(Path.Combine(runFolder, "notes_b.txt")));
+        }
+    }
+}
