@@ -1,5 +1,6 @@
 using ElbeVex.Core;
 using ElbeVex.Service;
+using ElbeVex.Stubs;
 using ICSharpCode.SharpZipLib.Zip;
 using Microsoft.Extensions.DependencyInjection;
 using Xunit;
@@ -158,10 +159,13 @@ namespace ElbeVex.Tests
         }
 
         [Fact]
-        public async Task TrialPastSevenDaysStopsTheRunAsLicenseExpired()
+        public async Task TrialPastSevenDaysStopsTheRunAsLicenseExpiredAndMailsSupport()
         {
             // A trial started today lets runs through (every other test here runs on one).
             using var host = new ServiceEngineHost(trialStartedDaysAgo: 8);
+            var mailFolder = Path.Combine(host.WorkFolder, "mail");
+            using var sink = SmtpSink.Start(0, mailFolder);
+            Environment.SetEnvironmentVariable("ELBEVEX_SMTP_PORT", sink.Port.ToString());
             var job = host.AddJob(UniqueName("Licence"), host.MakeFolder("Docs", "a.txt"));
 
             var completion = await host.RunAsync(job);
@@ -169,6 +173,21 @@ namespace ElbeVex.Tests
             Assert.Equal("License Expired", completion.ErrorMessage);
             Assert.Equal("License Expired", host.Stored(job).Status);
             Assert.False(Directory.Exists(host.Dest));
+            Assert.Contains(job.Name, File.ReadAllText(Assert.Single(Directory.GetFiles(mailFolder, "*.eml"))));
+
+            // A key saved as the App saves it is seen by the Service; the unreachable licence server cannot confirm it.
+            var keyPath = Path.Combine(ServiceEngineHost.DataFolder, "license.key");
+            File.WriteAllText(keyPath, Convert.ToBase64String(EncryptionHelper.Encrypt(System.Text.Encoding.UTF8.GetBytes("ABCD-1234-EFGH-5678"))));
+            try
+            {
+                Assert.Equal("ABCD...5678", host.Provider.GetRequiredService<LicenseService>().GetMaskedSavedLicenseKey());
+                await host.RunAsync(job);
+                Assert.Equal("Deferred", host.Stored(job).Status);
+            }
+            finally
+            {
+                File.Delete(keyPath);
+            }
         }
 
         [Fact]
