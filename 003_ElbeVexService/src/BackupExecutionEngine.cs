@@ -740,7 +740,7 @@ namespace ElbeVex.Service
             return stem + "_" + suffix + extension;
         }
 
-        private static string SanitizePathSegment(string value)
+        internal static string SanitizePathSegment(string value)
         {
             if (string.IsNullOrWhiteSpace(value))
                 return "BackupJob";

@@ -71,7 +71,8 @@ namespace ElbeVex.Service
 
                     case "RESTORE_ARCHIVE":
                         var restore = Read<RestoreRequest>(payload);
-                        await _orchestrator.RestoreArchiveAsync(restore.ArchivePath ?? string.Empty, restore.DestinationDirectory ?? string.Empty, restore.ArchivePassword);
+                        await _orchestrator.RestoreArchiveAsync(restore.ArchivePath ?? string.Empty, restore.DestinationDirectory ?? string.Empty,
+                            restore.ArchivePassword ?? StoredArchivePassword(restore.ArchivePath));
                         return Ok();
 
                     case "GET_AUTH_URL":
@@ -230,6 +231,16 @@ namespace ElbeVex.Service
         private static T Read<T>(string payload) where T : class =>
             JsonConvert.DeserializeObject<T>(payload, BackupPipeServer.JsonSettings)
             ?? throw new ArgumentException("The command payload is missing.");
+
+        // Without a recovery file the App sends no password: on the same system the job that wrote
+        // the archive ("{yyyy-MM-dd_HH-mm-ss}_{job name}.zip") still holds it.
+        private string? StoredArchivePassword(string? archivePath)
+        {
+            var name = Path.GetFileNameWithoutExtension(archivePath ?? string.Empty);
+            var job = _orchestrator.GetJobs()?.FirstOrDefault(j => !string.IsNullOrWhiteSpace(j.ArchivePasswordEncrypted)
+                && name.EndsWith("_" + BackupExecutionEngine.SanitizePathSegment(j.Name), StringComparison.OrdinalIgnoreCase));
+            return job == null ? null : EncryptionHelper.DecryptFromBase64(job.ArchivePasswordEncrypted!);
+        }
 
         private static IpcResponse Ok(string? payload = null) => new IpcResponse { Success = true, Payload = payload };
 

@@ -201,6 +201,8 @@ namespace ElbeVex.Service
         {
             if (string.IsNullOrWhiteSpace(status)) return false;
             return status.Contains("Preparing", StringComparison.OrdinalIgnoreCase)
+                || status.Contains("Snapshot", StringComparison.OrdinalIgnoreCase)
+                || status.Contains("Transferring", StringComparison.OrdinalIgnoreCase)
                 || status.Contains("Uploading", StringComparison.OrdinalIgnoreCase)
                 || status.Contains("Compressing", StringComparison.OrdinalIgnoreCase)
                 || status.Contains("Staging", StringComparison.OrdinalIgnoreCase)

@@ -215,6 +215,15 @@ namespace ElbeVex.Tests
             var wrong = await SendAsync("RESTORE_ARCHIVE", Payload("wrong", "bad"));
             Assert.False(wrong.Success);
             Assert.False(string.IsNullOrWhiteSpace(wrong.Message));
+
+            // No recovery file: the job that wrote the archive gives its stored password.
+            var job = new BackupJob { JobId = Guid.NewGuid(), Name = "Pipe Restore", ArchivePasswordEncrypted = EncryptionHelper.EncryptToBase64("S3cret-pass") };
+            Assert.True((await SendAsync("SAVE_JOB", JsonConvert.SerializeObject(job))).Success);
+            archive = Path.Combine(_host.WorkFolder, "2026-01-01_00-00-00_Pipe Restore.zip");
+            File.Copy(Path.Combine(_host.WorkFolder, "backup.zip"), archive);
+            Assert.True((await SendAsync("RESTORE_ARCHIVE", Payload(null!, "same-system"))).Success);
+            Assert.True(File.Exists(Path.Combine(_host.WorkFolder, "same-system", "Docs", "a.txt")));
+            await SendAsync("DELETE_JOB", job.JobId.ToString());
         }
     }
 }

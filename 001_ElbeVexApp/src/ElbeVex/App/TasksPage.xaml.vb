@@ -198,9 +198,9 @@ Partial Public Class TasksPage
             ' it with the service's status.
             selectedJob.Status = "Running..."
 
-            Await _pipeClient.RunNowAsync(
+            If Not Await _pipeClient.RunNowAsync(
                     selectedJob.JobId,
-                    selectedLogId)
+                    selectedLogId) Then Throw New Exception("The backup service did not start the job.")
 
             BackupProgressSnapshotStore.Instance.SyncFromJob(selectedJob)
 
