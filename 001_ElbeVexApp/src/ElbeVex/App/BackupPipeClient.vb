@@ -291,7 +291,7 @@ Namespace ElbeVex.App
             Dim archivePw As String = Nothing
 
             ' The archive password is decrypted here, in the client, and travels in plain form
-            ' inside the RUN_JOB payload. It is set only for AES256Zip. Otherwise it stays Nothing
+            ' inside the RUN_JOB payload. It is set only for Aes256Zip. Otherwise it stays Nothing
             ' and is left out of the JSON.
             If matched.EnableBackupEncryption Then
                 encryptManifestSidecar = True
@@ -302,7 +302,7 @@ Namespace ElbeVex.App
                 ' sent. An encrypted job is never started without its password.
                 If archiveEncMode = BackupEncryptionMode.Aes256Zip Then
                     If String.IsNullOrWhiteSpace(matched.ArchivePasswordEncrypted) Then
-                        Debug.WriteLine($"[BackupPipeClient] RunNowAsync: job '{matched.Name}' has AES256Zip encryption enabled but no ArchivePasswordEncrypted value.")
+                        Debug.WriteLine($"[BackupPipeClient] RunNowAsync: job '{matched.Name}' has Aes256Zip encryption enabled but no ArchivePasswordEncrypted value.")
                         Return False
                     End If
 

@@ -118,7 +118,7 @@ Partial Public Class RestorePage
                     Throw New InvalidOperationException("The recovery file could not be read.")
                 End If
 
-                ' Only EncryptedZip payloads are accepted, and a blank password fails as well, so
+                ' Only Aes256Zip payloads are accepted, and a blank password fails as well, so
                 ' a non-empty password is always sent when a recovery file is used.
                 If payload.ArchiveEncryptionMode <> BackupEncryptionMode.Aes256Zip Then
                     Throw New InvalidOperationException("The selected recovery file does not contain a supported encrypted ZIP recovery payload.")

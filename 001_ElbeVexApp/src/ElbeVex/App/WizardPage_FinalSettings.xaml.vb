@@ -59,7 +59,7 @@ Namespace ElbeVex.App
                 If _job Is Nothing Then Return False
 
                 ' This checks the job's stored state, not only the checkbox. The page is valid
-                ' only with Automatic mode, a stored password and an exported recovery file.
+                ' only with Aes256Zip mode, a stored password and an exported recovery file.
                 Return _job.EnableBackupEncryption AndAlso
                        _job.ArchiveEncryptionMode = BackupEncryptionMode.Aes256Zip AndAlso
                        Not String.IsNullOrWhiteSpace(_job.ArchivePasswordEncrypted) AndAlso
@@ -299,7 +299,7 @@ Namespace ElbeVex.App
                 End If
 
                 ' Current page values are written to the job first so the exported file and its
-                ' default name match what the user sees. Compression is forced to ZipInstant
+                ' default name match what the user sees. Compression is forced to Zip
                 ' because encryption is only allowed with a ZIP archive.
                 _job.Name = JobName
                 _job.RetentionDays = RetentionDays

@@ -14,7 +14,7 @@ Partial Public Class WizardPage_SelectBackupType
         _job = job
 
         ' Initialise the display to reflect the current value of job.ProviderType.
-        ' Any provider other than LocalFolder is shown as Cloud.
+        ' Any provider other than LocalNetwork is shown as Cloud.
         If _job.ProviderType = ProviderType.LocalNetwork Then
             ' Setting IsChecked raises BackupTypeRadio_Checked, which InitializeComponent has
             ' already wired.
@@ -39,12 +39,12 @@ Partial Public Class WizardPage_SelectBackupType
     Public Sub SyncToJob() Implements IWizardPage.SyncToJob
         ' IsChecked is nullable, hence the explicit comparison with True.
         If LocalBackupRadio.IsChecked = True Then
-            ' Store LocalFolder so the wizard knows which choice needs a destination path.
+            ' Store LocalNetwork so the wizard knows which choice needs a destination path.
             _job.ProviderType = ProviderType.LocalNetwork
         Else
-            ' Cloud is selected. Reset LocalFolder to Google Drive as a safe default.
+            ' Cloud is selected. Reset LocalNetwork to Google Drive as a safe default.
             If _job.ProviderType = ProviderType.LocalNetwork Then
-                ' Only LocalFolder is replaced, so an existing cloud provider such as OneDrive
+                ' Only LocalNetwork is replaced, so an existing cloud provider such as OneDrive
                 ' survives revisiting this page.
                 _job.ProviderType = ProviderType.GoogleDrive
             End If

@@ -146,7 +146,7 @@ Partial Public Class WizardPage_SelectDestination
         _isUiInitialized = False
 
         ' The mode comes from ExistingProvider, which the constructor copies from the job. With no
-        ' job it stays GoogleDrive. LocalFolder is only ever entered here, because
+        ' job it stays GoogleDrive. LocalNetwork is only ever entered here, because
         ' Provider_Checked maps every tag to a cloud provider.
         _selectedProvider = ExistingProvider
         If _selectedProvider = ProviderType.LocalNetwork Then
