@@ -73,7 +73,8 @@ namespace ElbeVex.Core
                 case PathTooLongException:
                     return BackupFailureCategory.PathTooLong;
                 case UnauthorizedAccessException:
-                    // The cloud session factories report a missing or unrefreshable sign-in this way.
+                    // The Google sign-in bootstrap reports a missing token this way (the session factories'
+                    // InvalidOperationException is sorted by its text).
                     return IsSignInText(ex.Message.ToLowerInvariant())
                         ? BackupFailureCategory.AuthenticationRequired
                         : AccessDenied(ex.Message, localFolderPath);

@@ -16,7 +16,8 @@ namespace ElbeVex.Service
     [SupportedOSPlatform("windows")]
     public class BackupPipeCommandHandler
     {
-        // A bad job id or a job that is already running is rejected as soon as the run starts.
+        // An empty or malformed job id, or a job that is already running, is rejected as soon as the run starts;
+        // a well-formed id of no saved job answers success and starts nothing.
         private static readonly TimeSpan RunRejectionWindow = TimeSpan.FromMilliseconds(250);
 
         private readonly ILogger<BackupPipeCommandHandler> _logger;

@@ -92,7 +92,7 @@ namespace ElbeVex.Service
                                     await _jobSemaphore.WaitAsync(stoppingToken);
                                     lockAcquired = true;
 
-                                    await _backupManager.ExecuteJobById(job.JobId.ToString());
+                                    await RunScheduledJobAsync(job);
                                 }
                                 catch (Exception ex)
                                 {
@@ -197,6 +197,14 @@ namespace ElbeVex.Service
             }
         }
 
+        // As the App's Run Now: the job's own encryption settings, with its stored password for Aes256Zip.
+        private Task RunScheduledJobAsync(BackupJob job)
+        {
+            var encrypted = job.EnableBackupEncryption && job.ArchiveEncryptionMode == BackupEncryptionMode.Aes256Zip;
+            return _backupManager.ExecuteJobById(job.JobId.ToString(), null, job.EnableBackupEncryption, job.ArchiveEncryptionMode,
+                encrypted ? EncryptionHelper.DecryptFromBase64(job.ArchivePasswordEncrypted!) : null);
+        }
+
         private static bool IsTransientExecutionState(string status)
         {
             if (string.IsNullOrWhiteSpace(status)) return false;
@@ -206,6 +214,7 @@ namespace ElbeVex.Service
                 || status.Contains("Uploading", StringComparison.OrdinalIgnoreCase)
                 || status.Contains("Compressing", StringComparison.OrdinalIgnoreCase)
                 || status.Contains("Staging", StringComparison.OrdinalIgnoreCase)
+                || status.Contains("Cancelling", StringComparison.OrdinalIgnoreCase)
                 || status.Contains("Running", StringComparison.OrdinalIgnoreCase);
         }
 

@@ -47,7 +47,7 @@ namespace ElbeVex.Service
         {
             var resolution = LocalDestinationResolver.Resolve(job);
             if (!resolution.Success)
-                throw new DirectoryNotFoundException(resolution.Message);
+                throw new DirectoryNotFoundException($"{resolution.Message} ({job.LocalFolderPath})");
 
             var destinationRoot = resolution.ResolvedPath;
             _logger.LogInformation("Local destination for job {JobId}: {Path} ({Mode})", job.JobId, destinationRoot, resolution.ResolutionMode);
@@ -177,6 +177,14 @@ namespace ElbeVex.Service
                         "Upload file",
                         OnRetry);
                 }
+
+                // Empty folders hold no file to create them: the run folder keeps the tree a local copy would.
+                foreach (var directory in Directory.GetDirectories(dataPath, "*", SearchOption.AllDirectories).Where(d => !Directory.EnumerateFileSystemEntries(d).Any()))
+                    await _retryPolicy.ExecuteCloudAsync(
+                        () => cloud.EnsureFolderPathAsync(Path.GetRelativePath(dataPath, directory).Replace(Path.DirectorySeparatorChar, '\\'), runFolderId),
+                        cancellationToken,
+                        "Create folder",
+                        OnRetry);
             }
 
             if (job.RetentionDays <= 0)

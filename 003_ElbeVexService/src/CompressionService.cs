@@ -126,6 +126,8 @@ public class CompressionService
         catch
         {
             TryDeletePartialZip(destinationZipFile);
+            // Closing the half-written entry throws a ZipException that would hide the cancellation.
+            cancellationToken.ThrowIfCancellationRequested();
             throw;
         }
     }

@@ -242,14 +242,12 @@ namespace ElbeVex.Service
             {
                 result.RecordScanned();
 
-                if (!RunNamePattern.IsMatch(item.Name ?? string.Empty) || item.CreatedTimeDateTimeOffset == null)
+                if (!RunNamePattern.IsMatch(item.Name ?? string.Empty) || item.CreatedTimeDateTimeOffset == null
+                    || item.CreatedTimeDateTimeOffset >= cutoff)
                 {
                     result.RecordSkipped();
                     continue;
                 }
-
-                if (item.CreatedTimeDateTimeOffset >= cutoff)
-                    continue;
 
                 try
                 {

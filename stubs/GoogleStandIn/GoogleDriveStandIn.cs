@@ -1,9 +1,10 @@
 // Stand-in for the Google Drive API v3 (NOT Google code): a small working replacement over HTTP.
-// Folders and files live on disk under <dataDir>/drive (<id>.json metadata, <id>.bin content) with generated ids.
-// Serves what the ElbeVex Service sends through Google.Apis.Drive.v3: about?fields=user, files.list (q with
-// 'id' in parents / name / mimeType / trashed joined by "and", pageSize/pageToken, oldest first), files.create (metadata, and the
-// resumable upload under /upload/drive/v3/files), files.get (alt=media for content) and files.delete.
-// Every call needs a Bearer access token the sign-in stand-in issued and has not revoked.
+// One Drive per signed-in user: folders and files live on disk under <dataDir>/drive (<id>.json metadata with the
+// owner's email, <id>.bin content) with generated ids. Serves what the ElbeVex Service sends through Google.Apis.Drive.v3:
+// about?fields=user, files.list (q with 'id' in parents / name = / mimeType = / trashed = joined by "and",
+// pageSize/pageToken, oldest first), files.create (metadata, and the resumable upload under /upload/drive/v3/files),
+// files.get (metadata) and files.delete. Every call needs a Bearer access token the sign-in stand-in issued and has not
+// revoked; it says whose Drive the call sees.
 using System.Globalization;
 using System.Net;
 using System.Text.Json;
@@ -18,6 +19,7 @@ internal sealed class GoogleDriveStandIn
     public sealed class Item
     {
         public string Id { get; set; } = "";
+        public string Owner { get; set; } = "";
         public string Name { get; set; } = "";
         public string MimeType { get; set; } = "";
         public List<string> Parents { get; set; } = new();
@@ -37,7 +39,6 @@ internal sealed class GoogleDriveStandIn
     private readonly GoogleSignInStandIn _signIn;
     private readonly Dictionary<string, Item> _items = new();
     private readonly Dictionary<string, UploadSession> _uploads = new();
-    private readonly string _rootId;
 
     public GoogleDriveStandIn(string dir, GoogleSignInStandIn signIn)
     {
@@ -48,17 +49,6 @@ internal sealed class GoogleDriveStandIn
         {
             var item = JsonSerializer.Deserialize<Item>(File.ReadAllText(file));
             if (item != null) _items[item.Id] = item;
-        }
-
-        var rootIdPath = Path.Combine(dir, "root.id");
-        if (File.Exists(rootIdPath))
-        {
-            _rootId = File.ReadAllText(rootIdPath).Trim();
-        }
-        else
-        {
-            _rootId = Save(new Item { Id = GoogleStandInServer.NewId(19), Name = "My Drive", MimeType = FolderMimeType, CreatedTime = DateTime.UtcNow }).Id;
-            File.WriteAllText(rootIdPath, _rootId);
         }
     }
 
@@ -81,29 +71,29 @@ internal sealed class GoogleDriveStandIn
         lock (_gate)
         {
             if (isUpload && method == "POST") StartUpload(ctx);
-            else if (isUpload && method == "PUT") ContinueUpload(ctx);
+            else if (isUpload && method == "PUT") ContinueUpload(ctx, email);
             else if (sub == "about" && method == "GET")
                 GoogleStandInServer.WriteJson(ctx.Response, 200, new JsonObject
                 {
                     ["kind"] = "drive#about",
                     ["user"] = new JsonObject { ["kind"] = "drive#user", ["emailAddress"] = email, ["displayName"] = email.Split('@')[0] }
                 });
-            else if (sub == "files" && method == "GET") List(ctx);
+            else if (sub == "files" && method == "GET") List(ctx, email);
             else if (sub == "files" && method == "POST")
-                Create(ctx, JsonNode.Parse(GoogleStandInServer.ReadBody(ctx.Request)) as JsonObject ?? new JsonObject(), null);
+                Create(ctx, email, JsonNode.Parse(GoogleStandInServer.ReadBody(ctx.Request)) as JsonObject ?? new JsonObject(), null);
             else if (sub.StartsWith("files/", StringComparison.Ordinal) && !sub.Substring(6).Contains('/') && method is "GET" or "DELETE")
-                GetOrDelete(ctx, Uri.UnescapeDataString(sub.Substring(6)), method == "DELETE");
+                GetOrDelete(ctx, email, Uri.UnescapeDataString(sub.Substring(6)), method == "DELETE");
             else
                 GoogleStandInServer.WriteError(ctx.Response, 404, "notFound", $"{method} {path} is not served by this stand-in.");
         }
         return true;
     }
 
-    private void List(HttpListenerContext ctx)
+    private void List(HttpListenerContext ctx, string email)
     {
         var q = ctx.Request.QueryString;
         Func<Item, bool> filter;
-        try { filter = ParseQuery(q["q"]); }
+        try { filter = ParseQuery(q["q"], email); }
         catch (FormatException ex)
         {
             GoogleStandInServer.WriteError(ctx.Response, 400, "invalid", "Invalid Value: q. " + ex.Message);
@@ -114,7 +104,7 @@ internal sealed class GoogleDriveStandIn
         var offset = int.TryParse(q["pageToken"], out var token) ? token : 0;
         var matches = q["spaces"] is { } spaces && !spaces.Split(',').Contains("drive")
             ? new List<Item>()
-            : _items.Values.Where(i => i.Id != _rootId).Where(filter).OrderBy(i => i.CreatedTime).ThenBy(i => i.Id, StringComparer.Ordinal).ToList();
+            : _items.Values.Where(i => i.Owner == email && i.Parents.Count > 0).Where(filter).OrderBy(i => i.CreatedTime).ThenBy(i => i.Id, StringComparer.Ordinal).ToList();
 
         var body = new JsonObject
         {
@@ -126,12 +116,12 @@ internal sealed class GoogleDriveStandIn
         GoogleStandInServer.WriteJson(ctx.Response, 200, body);
     }
 
-    private void Create(HttpListenerContext ctx, JsonObject metadata, string? contentPath)
+    private void Create(HttpListenerContext ctx, string email, JsonObject metadata, string? contentPath)
     {
         var parents = metadata["parents"] is JsonArray array
-            ? array.Select(p => ResolveId(p!.GetValue<string>())).ToList()
-            : new List<string> { _rootId };
-        var missing = parents.FirstOrDefault(p => !_items.TryGetValue(p, out var parent) || parent.MimeType != FolderMimeType);
+            ? array.Select(p => ResolveId(p!.GetValue<string>(), email)).ToList()
+            : new List<string> { RootOf(email) };
+        var missing = parents.FirstOrDefault(p => !_items.TryGetValue(p, out var parent) || parent.Owner != email || parent.MimeType != FolderMimeType);
         if (missing != null)
         {
             GoogleStandInServer.WriteError(ctx.Response, 404, "notFound", $"File not found: {missing}.");
@@ -141,12 +131,11 @@ internal sealed class GoogleDriveStandIn
         var item = new Item
         {
             Id = GoogleStandInServer.NewId(33),
+            Owner = email,
             Name = (string?)metadata["name"] ?? "Untitled",
             MimeType = (string?)metadata["mimeType"] ?? "application/octet-stream",
             Parents = parents,
-            CreatedTime = DateTime.TryParse((string?)metadata["createdTime"], CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal, out var created)
-                ? created
-                : DateTime.UtcNow
+            CreatedTime = DateTime.UtcNow
         };
         if (contentPath != null)
         {
@@ -180,7 +169,7 @@ internal sealed class GoogleDriveStandIn
         ctx.Response.ContentLength64 = 0;
     }
 
-    private void ContinueUpload(HttpListenerContext ctx)
+    private void ContinueUpload(HttpListenerContext ctx, string email)
     {
         var uploadId = ctx.Request.QueryString["upload_id"] ?? "";
         if (!_uploads.TryGetValue(uploadId, out var session))
@@ -211,7 +200,7 @@ internal sealed class GoogleDriveStandIn
         if (total == session.Received)
         {
             _uploads.Remove(uploadId);
-            Create(ctx, session.Metadata, session.TempPath);
+            Create(ctx, email, session.Metadata, session.TempPath);
             return;
         }
         WriteResumeIncomplete(ctx, session);
@@ -225,10 +214,10 @@ internal sealed class GoogleDriveStandIn
         ctx.Response.ContentLength64 = 0;
     }
 
-    private void GetOrDelete(HttpListenerContext ctx, string id, bool delete)
+    private void GetOrDelete(HttpListenerContext ctx, string email, string id, bool delete)
     {
-        id = ResolveId(id);
-        if (!_items.TryGetValue(id, out var item))
+        id = ResolveId(id, email);
+        if (!_items.TryGetValue(id, out var item) || item.Owner != email)
         {
             GoogleStandInServer.WriteError(ctx.Response, 404, "notFound", $"File not found: {id}.");
             return;
@@ -238,15 +227,6 @@ internal sealed class GoogleDriveStandIn
         {
             DeleteTree(item);
             ctx.Response.StatusCode = 204;
-            return;
-        }
-
-        if (ctx.Request.QueryString["alt"] == "media")
-        {
-            var bytes = File.Exists(ContentPath(id)) ? File.ReadAllBytes(ContentPath(id)) : Array.Empty<byte>();
-            ctx.Response.ContentType = item.MimeType;
-            ctx.Response.ContentLength64 = bytes.Length;
-            ctx.Response.OutputStream.Write(bytes);
             return;
         }
         GoogleStandInServer.WriteJson(ctx.Response, 200, ToJson(item));
@@ -261,8 +241,8 @@ internal sealed class GoogleDriveStandIn
         File.Delete(ContentPath(item.Id));
     }
 
-    /// <summary>Parses the q terms ElbeVex sends: 'id' in parents, name/mimeType =, != or contains 'text', trashed = true|false, joined by "and".</summary>
-    private Func<Item, bool> ParseQuery(string? query)
+    /// <summary>Parses the q terms ElbeVex sends: 'id' in parents, name/mimeType = 'text', trashed = true|false, joined by "and".</summary>
+    private Func<Item, bool> ParseQuery(string? query, string email)
     {
         var terms = new List<Func<Item, bool>>();
         var pos = 0;
@@ -282,7 +262,7 @@ internal sealed class GoogleDriveStandIn
 
             if (text[pos] == '\'')
             {
-                var parentId = ResolveId(ReadLiteral(text, ref pos));
+                var parentId = ResolveId(ReadLiteral(text, ref pos), email);
                 SkipSpaces(text, ref pos);
                 if (!text.Substring(pos).StartsWith("in parents", StringComparison.Ordinal))
                     throw new FormatException($"Expected 'in parents' at {pos}.");
@@ -293,31 +273,21 @@ internal sealed class GoogleDriveStandIn
 
             var field = ReadWord(text, ref pos);
             SkipSpaces(text, ref pos);
-            var op = text.Substring(pos).StartsWith("!=", StringComparison.Ordinal) ? "!="
-                : text.Substring(pos).StartsWith("=", StringComparison.Ordinal) ? "="
-                : text.Substring(pos).StartsWith("contains", StringComparison.Ordinal) ? "contains"
-                : throw new FormatException($"Unknown operator at {pos}.");
-            pos += op.Length;
+            if (pos >= text.Length || text[pos] != '=') throw new FormatException($"Unknown operator at {pos}.");
+            pos++;
             SkipSpaces(text, ref pos);
 
             if (field == "trashed")
             {
                 var value = ReadWord(text, ref pos);
-                if (value is not ("true" or "false") || op == "contains") throw new FormatException("trashed takes = true|false.");
-                var wantTrashed = (value == "true") == (op == "=");
-                terms.Add(_ => !wantTrashed);
+                if (value is not ("true" or "false")) throw new FormatException("trashed takes = true|false.");
+                terms.Add(_ => value == "false");
                 continue;
             }
 
             if (field is not ("name" or "mimeType")) throw new FormatException($"Unsupported field '{field}'.");
             var literal = ReadLiteral(text, ref pos);
-            Func<Item, string> get = field == "name" ? i => i.Name : i => i.MimeType;
-            terms.Add(op switch
-            {
-                "=" => i => get(i) == literal,
-                "!=" => i => get(i) != literal,
-                _ => i => get(i).Contains(literal, StringComparison.OrdinalIgnoreCase)
-            });
+            terms.Add(field == "name" ? i => i.Name == literal : i => i.MimeType == literal);
         }
         return item => terms.All(term => term(item));
     }
@@ -348,7 +318,12 @@ internal sealed class GoogleDriveStandIn
         throw new FormatException("Unterminated quoted value.");
     }
 
-    private string ResolveId(string id) => id == "root" ? _rootId : id;
+    private string ResolveId(string id, string email) => id == "root" ? RootOf(email) : id;
+
+    /// <summary>The id of the user's "My Drive", made on the user's first call.</summary>
+    private string RootOf(string email) =>
+        _items.Values.FirstOrDefault(i => i.Owner == email && i.Parents.Count == 0)?.Id
+        ?? Save(new Item { Id = GoogleStandInServer.NewId(19), Owner = email, Name = "My Drive", MimeType = FolderMimeType, CreatedTime = DateTime.UtcNow }).Id;
 
     private string MetaPath(string id) => Path.Combine(_dir, id + ".json");
 

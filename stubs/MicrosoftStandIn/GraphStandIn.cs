@@ -3,9 +3,9 @@
 // needs a bearer token the sign-in stand-in issued and has not revoked (else 401 InvalidAuthenticationToken).
 // GET /v1.0/me/drive
 // GET|DELETE /v1.0/drives/{d}/root | /items/{id} | /root:/{path}: | /items/{id}:/{path}:
-// GET|POST   .../children  (paged by $top/$skiptoken; POST creates a folder, @microsoft.graph.conflictBehavior)
-// PUT  .../items/{id}:/{name}:/content              (small upload)
-// POST .../items/{id}:/{name}:/createUploadSession  -> uploadUrl; PUT|DELETE /upload/{session} with Content-Range
+// GET|POST   .../children  (pages of 200 with a $skiptoken nextLink; POST creates a folder, failing on a name in use)
+// PUT  .../items/{id}:/{name}:/content              (small upload, replacing a file of that name)
+// POST .../items/{id}:/{name}:/createUploadSession  -> uploadUrl; PUT /upload/{session} with Content-Range
 using System.Net;
 using System.Text.Json;
 using System.Text.Json.Nodes;
@@ -34,7 +34,7 @@ internal sealed class GraphStandIn
         public long Received;
     }
 
-    private const int DefaultPageSize = 200;
+    private const int PageSize = 200;
     private static readonly Regex DriveRoute = new(
         @"^/v1\.0/drives/(?<d>[^/]+)/(?:root|items/(?<id>[^/:]+))(?::/?(?<p>[^:]*):?)?(?<op>/children|/content|/createUploadSession)?$");
     private static readonly char[] InvalidNameChars = "\"*:<>?/\\|".ToCharArray();
@@ -141,11 +141,10 @@ internal sealed class GraphStandIn
                 CreateFolder(ctx, target);
                 break;
             case ("/content", "PUT") when newName != null:
-                var query = ctx.Request.QueryString["@microsoft.graph.conflictBehavior"] ?? "replace";
-                if (!CheckNewName(ctx, target, newName, query, isFileUpload: true))
+                if (!CheckNewName(ctx, target, newName, "replace", isFileUpload: true))
                     return;
-                var replaced = query == "replace" && ChildByName(target, newName) != null;
-                var item = SaveFile(target, query == "rename" ? FreeName(target, newName) : newName, ctx.Request.InputStream, null);
+                var replaced = ChildByName(target, newName) != null;
+                var item = SaveFile(target, newName, ctx.Request.InputStream, null);
                 MicrosoftStandInServer.WriteJson(ctx.Response, replaced ? 200 : 201, ToJson(item));
                 break;
             case ("/createUploadSession", "POST") when newName != null:
@@ -156,7 +155,7 @@ internal sealed class GraphStandIn
                 var sessionId = MicrosoftStandInServer.NewId(24);
                 var session = new UploadSession
                 {
-                    DriveId = target.DriveId, ParentId = target.Id, Name = behavior == "rename" ? FreeName(target, newName) : newName,
+                    DriveId = target.DriveId, ParentId = target.Id, Name = newName,
                     TempPath = Path.Combine(_uploadsDir, sessionId)
                 };
                 File.WriteAllBytes(session.TempPath, Array.Empty<byte>());
@@ -176,16 +175,14 @@ internal sealed class GraphStandIn
 
     private void ListChildren(HttpListenerContext ctx, Item folder)
     {
-        var q = ctx.Request.QueryString;
-        var top = int.TryParse(q["$top"], out var t) && t > 0 ? t : DefaultPageSize;
-        var skip = int.TryParse(q["$skiptoken"], out var s) ? s : 0;
+        var skip = int.TryParse(ctx.Request.QueryString["$skiptoken"], out var s) ? s : 0;
         var children = _items.Values.Where(i => i.ParentId == folder.Id).OrderBy(i => i.Name, StringComparer.OrdinalIgnoreCase).ToList();
-        var page = new JsonArray(children.Skip(skip).Take(top).Select(i => (JsonNode)ToJson(i)).ToArray());
+        var page = new JsonArray(children.Skip(skip).Take(PageSize).Select(i => (JsonNode)ToJson(i)).ToArray());
         var result = new JsonObject { ["value"] = page };
-        if (skip + top < children.Count)
+        if (skip + PageSize < children.Count)
         {
             var next = System.Web.HttpUtility.ParseQueryString(ctx.Request.Url!.Query);
-            next["$skiptoken"] = (skip + top).ToString();
+            next["$skiptoken"] = (skip + PageSize).ToString();
             result["@odata.nextLink"] = _baseUrl + ctx.Request.Url.AbsolutePath + "?" + next;
         }
         MicrosoftStandInServer.WriteJson(ctx.Response, 200, result);
@@ -195,22 +192,19 @@ internal sealed class GraphStandIn
     {
         var body = JsonNode.Parse(ReadBody(ctx.Request));
         var name = body?["name"]?.GetValue<string>() ?? "";
-        var behavior = body?["@microsoft.graph.conflictBehavior"]?.GetValue<string>() ?? "fail";
         if (body?["folder"] == null)
         {
             MicrosoftStandInServer.WriteError(ctx.Response, 400, "invalidRequest", "Only folders can be created without content.");
             return;
         }
-        if (!CheckNewName(ctx, parent, name, behavior, isFileUpload: false))
+        if (!CheckNewName(ctx, parent, name, "fail", isFileUpload: false))
             return;
-        if (behavior == "replace" && ChildByName(parent, name) is { } old)
-            Delete(old);
 
         var now = DateTime.UtcNow;
         var folder = new Item
         {
             Id = MicrosoftStandInServer.NewId(16), DriveId = parent.DriveId, ParentId = parent.Id,
-            Name = behavior == "rename" ? FreeName(parent, name) : name, IsFolder = true, Created = now, Modified = now
+            Name = name, IsFolder = true, Created = now, Modified = now
         };
         Save(folder);
         MicrosoftStandInServer.WriteJson(ctx.Response, 201, ToJson(folder));
@@ -221,13 +215,6 @@ internal sealed class GraphStandIn
         if (!_sessions.TryGetValue(sessionId, out var session))
         {
             MicrosoftStandInServer.WriteError(ctx.Response, 404, "itemNotFound", "The upload session does not exist or has expired.");
-            return;
-        }
-        if (ctx.Request.HttpMethod == "DELETE")
-        {
-            _sessions.Remove(sessionId);
-            File.Delete(session.TempPath);
-            ctx.Response.StatusCode = 204;
             return;
         }
 
@@ -276,7 +263,7 @@ internal sealed class GraphStandIn
             return false;
         }
         var existing = ChildByName(parent, name);
-        if (existing != null && behavior != "rename" && !(behavior == "replace" && !(isFileUpload && existing.IsFolder)))
+        if (existing != null && !(behavior == "replace" && !(isFileUpload && existing.IsFolder)))
         {
             MicrosoftStandInServer.WriteError(ctx.Response, 409, "nameAlreadyExists", $"An item named '{name}' already exists.");
             return false;
@@ -331,14 +318,6 @@ internal sealed class GraphStandIn
 
     private Item? ChildByName(Item parent, string name) =>
         _items.Values.FirstOrDefault(i => i.ParentId == parent.Id && string.Equals(i.Name, name, StringComparison.OrdinalIgnoreCase));
-
-    private string FreeName(Item parent, string name)
-    {
-        var candidate = name;
-        for (var n = 1; ChildByName(parent, candidate) != null; n++)
-            candidate = Path.GetFileNameWithoutExtension(name) + " " + n + Path.GetExtension(name);
-        return candidate;
-    }
 
     private void Save(Item item)
     {

@@ -2,15 +2,11 @@ Imports System.IO
 Imports ElbeVex.App.ElbeVex.App
 Imports Xunit
 
-''' <summary>
-''' The App's licence check against the shared data folder. The files it uses are saved first and
-''' put back afterwards; run under flock /tmp/elbevex-tests.lock.
-''' </summary>
-<Collection("ServiceHost")>
-Public Class LicenseServiceTests
+''' <summary>Saves the licence files of the shared data folder, removes them, and puts them back on Dispose.</summary>
+Public Class LicenseFilesKept
     Implements IDisposable
 
-    Private Shared ReadOnly DataFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "ElbeVex")
+    Public Shared ReadOnly DataFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "ElbeVex")
     Private Shared ReadOnly LicenseFiles As String() = {"trial.details", "license.key", "license.details"}
     Private ReadOnly _folderExisted As Boolean = Directory.Exists(DataFolder)
     Private ReadOnly _saved As New Dictionary(Of String, Byte())
@@ -38,6 +34,12 @@ Public Class LicenseServiceTests
             Directory.Delete(DataFolder)
         End If
     End Sub
+End Class
+
+''' <summary>The App's licence check against the shared data folder, its licence files kept as they were found.</summary>
+<Collection("ServiceHost")>
+Public Class LicenseServiceTests
+    Inherits LicenseFilesKept
 
     <Fact>
     Public Async Function StartTrial_ThenValidate_GivesSevenDayTrial() As Task

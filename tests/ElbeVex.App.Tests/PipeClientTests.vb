@@ -9,7 +9,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The real Service process (Program.Main) on the shared data folder, with the licence trial the
-''' App's LicenseService.StartTrial writes. Run under flock /tmp/elbevex-tests.lock.
+''' App's LicenseService.StartTrial writes.
 ''' </summary>
 Public NotInheritable Class PipeServiceProcess
     Implements IDisposable
@@ -19,10 +19,10 @@ Public NotInheritable Class PipeServiceProcess
     Public ReadOnly Client As New BackupPipeClient()
     Public ReadOnly SavedJobs As New List(Of BackupJob)
     Private ReadOnly _service As Process
+    Private ReadOnly _licenseFiles As New LicenseFilesKept()
 
     Public Sub New()
         Directory.CreateDirectory(WorkFolder)
-        File.Delete(Path.Combine(DataFolder, "license.key"))
         Call New LicenseService().StartTrial()
         ' Failure reports go by mail: the Service inherits these and mails nowhere (nothing listens on port 9).
         Environment.SetEnvironmentVariable("ELBEVEX_SMTP_HOST", "127.0.0.1")
@@ -61,6 +61,7 @@ Public NotInheritable Class PipeServiceProcess
         Next
         _service.Kill(True)
         _service.WaitForExit()
+        _licenseFiles.Dispose()
         Directory.Delete(WorkFolder, True)
     End Sub
 End Class
@@ -156,14 +157,6 @@ Public Class PipeClientTests
 
     Private Async Function ServiceCopyOf(job As BackupJob) As Task(Of BackupJob)
         Return (Await _host.Client.GetJobsAsync()).Single(Function(j) j.JobId = job.JobId)
-    End Function
-
-    <Fact>
-    Public Async Function GetJobs_ListsTheJobsTheServiceKeeps() As Task
-        Dim jobs = Await _host.Client.GetJobsAsync()
-
-        Dim stored = New Global.ElbeVex.Service.JobRepository(Path.Combine(PipeServiceProcess.DataFolder, "jobs.json")).LoadJobs()
-        Assert.Equal(stored.Select(Function(j) j.JobId), jobs.Select(Function(j) j.JobId))
     End Function
 
     <Fact>

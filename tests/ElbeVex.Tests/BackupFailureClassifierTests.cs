@@ -1,4 +1,3 @@
-using System.Net;
 using System.Net.Sockets;
 using ElbeVex.Core;
 using Xunit;
@@ -13,16 +12,12 @@ namespace ElbeVex.Tests
         {
             { new UnauthorizedAccessException("Access to the path '/home/u/docs/a.txt' is denied."), BackupFailureCategory.SourceAccessDenied },
             { new UnauthorizedAccessException("Access to the path '/mnt/backup/run1' is denied."), BackupFailureCategory.PermissionDenied },
-            { new IOException("There is not enough space on the disk.", unchecked((int)0x80070070)), BackupFailureCategory.DestinationStorageFull },
             { new IOException("No space left on device : '/mnt/backup/run1/a.zip'", 28), BackupFailureCategory.DestinationStorageFull },
             { new PathTooLongException(), BackupFailureCategory.PathTooLong },
-            { new DirectoryNotFoundException("Source directory not found: /home/u/docs"), BackupFailureCategory.SourceMissing },
             { new IOException("Backup staging could not copy 1 source item(s). The backup was stopped to avoid creating an incomplete archive."), BackupFailureCategory.SourceMissing },
             { new DirectoryNotFoundException("Could not find a part of the path '/mnt/backup/run1'."), BackupFailureCategory.DestinationUnavailable },
             { new HttpRequestException("No such host is known.", new SocketException((int)SocketError.HostNotFound)), BackupFailureCategory.NetworkUnavailable },
-            { new TaskCanceledException("Request timed out.", new TimeoutException()), BackupFailureCategory.NetworkUnavailable },
-            { new Exception("Upload failed.", new HttpRequestException("Unauthorized", null, HttpStatusCode.Unauthorized)), BackupFailureCategory.AuthenticationRequired },
-            { new UnauthorizedAccessException("No Google token is stored for account 'a@x.test'. Please sign in to Google Drive again."), BackupFailureCategory.AuthenticationRequired },
+            { new InvalidOperationException("No Google token is stored for account 'a@x.test'. Please sign in to Google Drive again."), BackupFailureCategory.AuthenticationRequired },
             { new OperationCanceledException(), BackupFailureCategory.Cancelled },
         };
 

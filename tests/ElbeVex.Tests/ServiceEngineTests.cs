@@ -1,3 +1,4 @@
+using System.Reflection;
 using ElbeVex.Core;
 using ElbeVex.Service;
 using ElbeVex.Stubs;
@@ -7,12 +8,22 @@ using Xunit;
 
 namespace ElbeVex.Tests
 {
+    /// <summary>The licence files of the real data folder as found; Dispose puts them back.</summary>
+    internal sealed class LicenseFilesKept : IDisposable
+    {
+        private readonly Dictionary<string, byte[]?> _found = new[] { "trial.details", "license.key", "license.details" }
+            .Select(name => Path.Combine(ServiceEngineHost.DataFolder, name)).ToDictionary(path => path, path => File.Exists(path) ? File.ReadAllBytes(path) : null);
+
+        public void Dispose() { foreach (var (path, bytes) in _found) if (bytes != null) File.WriteAllBytes(path, bytes); else File.Delete(path); }
+    }
+
     /// <summary>The Service's classes joined as Program.cs registers them, on the real data folder.</summary>
     internal sealed class ServiceEngineHost : IDisposable
     {
         public static readonly string DataFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "ElbeVex");
         public readonly string WorkFolder = Path.Combine(Path.GetTempPath(), "elbevex-svc-" + Guid.NewGuid().ToString("N"));
         public readonly ServiceProvider Provider;
+        private readonly LicenseFilesKept _licenseFiles = new();
 
         public ServiceEngineHost(int trialStartedDaysAgo = 0)
         {
@@ -68,10 +79,14 @@ namespace ElbeVex.Tests
             return job;
         }
 
-        public async Task<JobCompletedEvent> RunAsync(BackupJob job, string? password = null)
+        public async Task<JobCompletedEvent> RunAsync(BackupJob job, string? password = null, bool scheduled = false)
         {
-            await Orchestrator.ExecuteJobById(job.JobId.ToString(), null, password != null,
-                password != null ? BackupEncryptionMode.Aes256Zip : BackupEncryptionMode.None, password);
+            if (scheduled) // As the scheduler's trigger loop starts a due job, with no password handed in.
+                await (Task)typeof(BackupSchedulerService).GetMethod("RunScheduledJobAsync", BindingFlags.NonPublic | BindingFlags.Instance)!
+                    .Invoke(Provider.GetRequiredService<BackupSchedulerService>(), new object[] { Stored(job) })!;
+            else
+                await Orchestrator.ExecuteJobById(job.JobId.ToString(), null, password != null,
+                    password != null ? BackupEncryptionMode.Aes256Zip : BackupEncryptionMode.None, password);
             Assert.True(Orchestrator.TryReadNextCompletion(out var completion));
             return completion;
         }
@@ -83,7 +98,7 @@ namespace ElbeVex.Tests
         public void Dispose()
         {
             Provider.Dispose();
-            File.WriteAllText(Path.Combine(DataFolder, "trial.details"), DateTime.Now.ToString("yyyy-MM-dd"));
+            _licenseFiles.Dispose();
             Directory.Delete(WorkFolder, true);
         }
     }
@@ -94,18 +109,21 @@ namespace ElbeVex.Tests
         private static string UniqueName(string prefix) => prefix + "-" + Guid.NewGuid().ToString("N")[..8];
 
         [Theory]
-        [InlineData(BackupCompressionMode.None, null)]
-        [InlineData(BackupCompressionMode.Zip, null)]
-        [InlineData(BackupCompressionMode.Zip, "S3cret-pass")]
-        public async Task LocalJobWithTwoFoldersAndAFileLandsAtTheDestination(BackupCompressionMode mode, string? password)
+        [InlineData(BackupCompressionMode.None, null, false)]
+        [InlineData(BackupCompressionMode.Zip, null, false)]
+        [InlineData(BackupCompressionMode.Zip, "S3cret-pass", false)]
+        [InlineData(BackupCompressionMode.Zip, "S3cret-pass", true)]
+        public async Task LocalJobWithTwoFoldersAndAFileLandsAtTheDestination(BackupCompressionMode mode, string? password, bool scheduled)
         {
             using var host = new ServiceEngineHost();
             var job = host.AddJob(UniqueName("Local"), host.MakeFolder("Docs", "a.txt", "b.txt"), host.MakeFolder("Pics", "p.txt"),
                 Path.Combine(host.MakeFolder("single", "notes.txt"), "notes.txt"));
             job.CompressionMode = mode;
+            if (password != null) // As the wizard saves an encrypted job.
+                (job.EnableBackupEncryption, job.ArchiveEncryptionMode, job.ArchivePasswordEncrypted) = (true, BackupEncryptionMode.Aes256Zip, EncryptionHelper.EncryptToBase64(password));
             host.Jobs.AddOrUpdateJob(job);
 
-            var completion = await host.RunAsync(job, password);
+            var completion = await host.RunAsync(job, password, scheduled);
 
             Assert.True(completion.IsSuccess, completion.ErrorMessage);
             var stored = host.Stored(job);
@@ -138,22 +156,28 @@ namespace ElbeVex.Tests
             Assert.Empty(Directory.GetDirectories(host.StagingRoot, job.JobId + "_*"));
         }
 
-        [Fact]
-        public async Task CancelDuringStagingEndsCancelledAndCleansStaging()
+        [Theory]
+        [InlineData(BackupCompressionMode.None, "Staging", 8)]
+        [InlineData(BackupCompressionMode.Zip, "Compressing", 30)]
+        public async Task CancelDuringARunEndsCancelledAndCleansStaging(BackupCompressionMode mode, string phase, int phaseStartPercent)
         {
             using var host = new ServiceEngineHost();
             var source = host.MakeFolder("big");
             using (var big = File.Create(Path.Combine(source, "big.bin"))) big.SetLength(256L * 1024 * 1024);
             var job = host.AddJob(UniqueName("Cancel"), source);
+            job.CompressionMode = mode;
+            host.Jobs.AddOrUpdateJob(job);
 
             var run = host.Orchestrator.ExecuteJobById(job.JobId.ToString());
-            while ((await host.Orchestrator.WaitForNextProgressAsync(CancellationToken.None)).Phase != "Staging") { }
+            JobProgressEvent progress;
+            do progress = await host.Orchestrator.WaitForNextProgressAsync(CancellationToken.None);
+            while (progress.Phase != phase || progress.Percent <= phaseStartPercent);
             Assert.True(host.Orchestrator.CancelJob(job.JobId.ToString()));
             await run;
 
             Assert.True(host.Orchestrator.TryReadNextCompletion(out var completion));
-            Assert.True(completion.IsCancelled);
-            Assert.Equal("Cancelled", host.Stored(job).Status);
+            Assert.True(completion.IsCancelled, completion.ErrorMessage);
+            Assert.Equal(("Cancelled", "Cancelled by user.", 0), (host.Stored(job).Status, host.Stored(job).LastErrorMessage, host.Stored(job).RetryCount));
             Assert.Empty(Directory.GetDirectories(host.StagingRoot, job.JobId + "_*"));
             Assert.False(Directory.Exists(host.Dest) && Directory.EnumerateFileSystemEntries(host.Dest).Any());
         }
@@ -213,6 +237,13 @@ namespace ElbeVex.Tests
             Assert.Equal("Local destination folder path is not configured.", completion.ErrorMessage);
             Assert.Contains("STEP: FAILED_PREFLIGHT", host.SessionLogOf(noDestination));
             Assert.Empty(Directory.GetDirectories(host.StagingRoot, noDestination.JobId + "_*"));
+
+            var usbNotConnected = host.AddJob(UniqueName("Usb"), host.MakeFolder("Docs", "a.txt"));
+            usbNotConnected.IsRemovableDestination = true;
+            usbNotConnected.LocalFolderPath = Path.Combine(host.WorkFolder, "usb", "Backups");
+            host.Jobs.AddOrUpdateJob(usbNotConnected);
+            completion = await host.RunAsync(usbNotConnected);
+            Assert.StartsWith("The backup destination is not available. Check that the drive", completion.ErrorMessage);
         }
 
         [Fact]

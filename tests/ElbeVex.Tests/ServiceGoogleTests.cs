@@ -4,8 +4,8 @@ using ElbeVex.Stubs.GoogleStandIn;
 using Google.Apis.Auth.OAuth2.Responses;
 using Microsoft.Extensions.Logging.Abstractions;
 using Newtonsoft.Json;
+using System.Text.Json.Nodes;
 using Xunit;
-using DriveFile = Google.Apis.Drive.v3.Data.File;
 
 namespace ElbeVex.Tests
 {
@@ -18,7 +18,7 @@ namespace ElbeVex.Tests
 
         private readonly string _standInDir = Path.Combine(Path.GetTempPath(), "elbevex-google-" + Guid.NewGuid().ToString("N"));
         private readonly string _email = $"user-{Guid.NewGuid():N}@example.com";
-        private readonly GoogleStandInServer _google;
+        private GoogleStandInServer _google;
         private readonly CloudAccountRepository _accounts = new(Path.Combine(DataFolder, "cloud_accounts.json"));
         private readonly GoogleDriveSessionFactory _sessions =
             new(NullLogger<GoogleDriveSessionFactory>.Instance, new GoogleTokenStorageProvisioner(NullLogger<GoogleTokenStorageProvisioner>.Instance));
@@ -116,13 +116,21 @@ namespace ElbeVex.Tests
         {
             var drive = await SignedInServiceAsync();
             var folder = await drive.CreateFolderAsync("Retention");
-            var client = await _sessions.CreateDriveServiceAsync(_account!);
-            async Task CreateOld(string name, string? mimeType = null) => await client.Files.Create(new DriveFile
+            var other = await drive.CreateFolderAsync("Other", folder);
+            var oldRun = Path.Combine(_standInDir, "2020-01-01_00-00-00_Job.zip");
+            File.WriteAllBytes(oldRun, new byte[10]);
+            await drive.UploadFileAsync(oldRun, folder);
+
+            // Age all the stand-in's store holds, then restart it on the same port to load that.
+            var store = Path.Combine(_standInDir, "drive");
+            foreach (var file in Directory.GetFiles(store, "*.json"))
             {
-                Name = name, MimeType = mimeType, Parents = new List<string> { folder }, CreatedTimeDateTimeOffset = DateTimeOffset.UtcNow.AddDays(-10)
-            }).ExecuteAsync();
-            await CreateOld("2020-01-01_00-00-00_Job.zip");
-            await CreateOld("Other", "application/vnd.google-apps.folder");
+                var item = JsonNode.Parse(File.ReadAllText(file))!;
+                item["CreatedTime"] = DateTime.UtcNow.AddDays(-10);
+                File.WriteAllText(file, item.ToJsonString());
+            }
+            _google.Dispose();
+            _google = GoogleStandInServer.Start(new Uri(_google.BaseUrl).Port, _standInDir, _email);
 
             var localRun = Path.Combine(_standInDir, DateTime.Now.ToString("yyyy-MM-dd_HH-mm-ss") + "_Job.zip");
             var content = new byte[300_000];
@@ -135,14 +143,9 @@ namespace ElbeVex.Tests
 
             var result = await drive.EnforceRetentionAsync(folder, 7);
 
-            Assert.Equal((3, 1, 1, 0), (result.ScannedItems, result.DeletedItems, result.SkippedItems, result.FailedItems));
-            var list = client.Files.List();
-            list.Q = $"'{folder}' in parents";
-            var remaining = (await list.ExecuteAsync()).Files;
-            Assert.Equal(new[] { Path.GetFileName(localRun), "Other" }, remaining.Select(f => f.Name).OrderBy(n => n, StringComparer.Ordinal));
-            using var downloaded = new MemoryStream();
-            await client.Files.Get(remaining.Single(f => f.Name != "Other").Id).DownloadAsync(downloaded);
-            Assert.Equal(content, downloaded.ToArray());
+            Assert.Equal((3, 1, 2, 0), (result.ScannedItems, result.DeletedItems, result.SkippedItems, result.FailedItems));
+            Assert.True(await drive.FolderExistsAsync(other));
+            Assert.Equal(content, File.ReadAllBytes(Assert.Single(Directory.GetFiles(store, "*.bin"))));
         }
 
         [Fact]

@@ -16,6 +16,7 @@ namespace ElbeVex.Tests
         public static readonly JsonSerializerSettings Settings = new() { DateFormatString = "yyyy-MM-ddTHH:mm:ss", NullValueHandling = NullValueHandling.Ignore };
         public readonly string WorkFolder = Path.Combine(Path.GetTempPath(), "elbevex-pipe-" + Guid.NewGuid().ToString("N"));
         private readonly Process _service;
+        private readonly LicenseFilesKept _licenseFiles = new();
 
         public ServicePipeHost()
         {
@@ -61,6 +62,7 @@ namespace ElbeVex.Tests
         {
             _service.Kill(true);
             _service.WaitForExit();
+            _licenseFiles.Dispose();
             new JobRepository(Path.Combine(DataFolder, "jobs.json")).MutateJobs(jobs => jobs.RemoveAll(j => j.LocalFolderPath?.StartsWith(WorkFolder) == true));
             Directory.Delete(WorkFolder, true);
         }

@@ -14,14 +14,14 @@ namespace ElbeVex.Tests
         {
             using var host = new ServiceEngineHost();
             var job = host.AddJob("Interrupted");
-            job.Status = "Transferring...";
+            job.Status = "Cancelling...";
             host.Jobs.AddOrUpdateJob(job);
             var orphan = Directory.CreateDirectory(Path.Combine(host.StagingRoot, $"{Guid.NewGuid()}_2020-01-01_000000_000", "Data")).Parent!.FullName;
 
             var scheduler = host.Provider.GetRequiredService<BackupSchedulerService>();
             await scheduler.StartAsync(CancellationToken.None);
             // ExecuteAsync runs in the background; both steps come before its first delay.
-            for (var i = 0; i < 100 && (Directory.Exists(orphan) || host.Stored(job).Status == "Transferring..."); i++)
+            for (var i = 0; i < 100 && (Directory.Exists(orphan) || host.Stored(job).Status == "Cancelling..."); i++)
                 await Task.Delay(100);
             await scheduler.StopAsync(CancellationToken.None);
 
