@@ -181,7 +181,20 @@ namespace ElbeVex.Service
                 }
 
                 cloud = _serviceFactory(job.ProviderType, job.CloudAccountId);
-                var readiness = await WaitForCloudReadinessAsync(cloud, job, cancellationToken);
+                CloudReadinessResult readiness;
+                try
+                {
+                    readiness = await WaitForCloudReadinessAsync(cloud, job, cancellationToken);
+                }
+                catch (OperationCanceledException)
+                {
+                    sessionLogger.LogGeneralFailure("Cancelled by user.");
+                    sessionLogger.SetStatus("CANCELLED");
+                    updateJobStatus?.Invoke(jobId, "Cancelled", null, "Cancelled by user.", false, 0, -1);
+                    progressOrchestrator.ReportTerminal("Cancelled", "Cancelled by user.", 0, 0);
+                    await signalCompletion.Invoke(job.Name, job.JobId, false, 0, 0, "Cancelled by user.", true);
+                    return;
+                }
                 if (!readiness.IsReady)
                 {
                     var isAuthFailure = readiness.FailureInfo.Category == BackupFailureCategory.AuthenticationRequired;
@@ -221,7 +234,11 @@ namespace ElbeVex.Service
                         }
 
                         job.DestinationFolderId = repairedFolderId;
-                        _repository.SaveJobs(allJobs);
+                        _repository.MutateJobs(jobs =>
+                        {
+                            var savedJob = jobs.FirstOrDefault(j => j.JobId == job.JobId);
+                            if (savedJob != null) savedJob.DestinationFolderId = repairedFolderId;
+                        });
                         _logger.LogInformation(
                             "Cloud destination self-healed for job {JobId} ({JobName}). New DestinationFolderId={DestinationFolderId}",
                             job.JobId,

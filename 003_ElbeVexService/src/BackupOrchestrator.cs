@@ -138,7 +138,15 @@ namespace ElbeVex.Service
                 if (!cts.IsCancellationRequested)
                 {
                     _logger.LogInformation("Manual stop requested for job {JobId}", parsedJobId);
-                    cts.Cancel();
+                    try
+                    {
+                        cts.Cancel();
+                    }
+                    catch (ObjectDisposedException)
+                    {
+                        // The run finished and released its source meanwhile.
+                        return false;
+                    }
                     PublishCancellationRequested(parsedJobId, context);
                     return true;
                 }

@@ -194,6 +194,7 @@ public class CompressionService
                 using Stream entryStream = zipFile.GetInputStream(entry);
                 using FileStream outputStream = File.Create(fullDestinationPath);
                 StreamUtils.Copy(entryStream, outputStream, buffer);
+                outputStream.Close();
 
                 try
                 {

@@ -282,9 +282,11 @@ namespace ElbeVex.Service
 
             var normalized = path.Trim();
 
-            if (normalized.StartsWith("/drive/root:", StringComparison.OrdinalIgnoreCase))
+            // "/drive/root:" for /me/drive requests, "/drives/{id}/root:" for requests by drive id.
+            var rootMarker = normalized.IndexOf("/root:", StringComparison.OrdinalIgnoreCase);
+            if (normalized.StartsWith("/drive", StringComparison.OrdinalIgnoreCase) && rootMarker >= 0)
             {
-                normalized = normalized.Substring("/drive/root:".Length);
+                normalized = normalized.Substring(rootMarker + "/root:".Length);
             }
 
             normalized = normalized.TrimStart('/');

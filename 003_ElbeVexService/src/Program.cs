@@ -81,7 +81,7 @@ public class Program
             };
 
             var host = builder.Build();
-            _ = host.RunAsync();
+            await host.StartAsync();
 
             LoggingProvider.LogException(new Exception("Service Engine Initialized Successfully."), "SYSTEM_START");
             await host.WaitForShutdownAsync();

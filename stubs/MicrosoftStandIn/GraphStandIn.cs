@@ -338,7 +338,7 @@ internal sealed class GraphStandIn
         item.IsFolder ? _items.Values.Where(i => i.ParentId == item.Id).Sum(SizeOf) : item.Size;
 
     private string PathOf(Item folder) =>
-        folder.ParentId == null ? "/drive/root:" : PathOf(_items[folder.ParentId]) + "/" + folder.Name;
+        folder.ParentId == null ? $"/drives/{folder.DriveId}/root:" : PathOf(_items[folder.ParentId]) + "/" + folder.Name;
 
     private JsonObject ToJson(Item item)
     {
