@@ -37,6 +37,9 @@ Public Class BackupProgressSnapshotTests
         Assert.Equal("1.5 KB/s", snapshot.TransferRateText)
         Assert.Equal("01:02:05", snapshot.EtaText)
 
+        snapshot.ApplyProgress(New JobProgressEvent With {.Percent = 15, .EstimatedSecondsRemaining = 90000})
+        Assert.Equal("25:00:00", snapshot.EtaText)
+
         snapshot.ApplyProgress(New JobProgressEvent With {.Percent = 20, .EstimatedSecondsRemaining = 125})
         Assert.Equal("N/A", snapshot.TransferRateText)
         Assert.Equal("02:05", snapshot.EtaText)

@@ -35,4 +35,23 @@ Public Class DestinationTests
             File.Delete(accountsFile)
         End Try
     End Function
+
+    <Fact>
+    Public Async Function CloudFolderTree_AFailedLoadKeepsThePlaceholderAndTheNextExpandLoads() As Task
+        Dim calls = 0
+        Dim node As New CloudFolderTreeNode(New CloudFolder With {.Id = "root", .Name = "OneDrive"}, ProviderType.OneDrive,
+            Function(folderId)
+                calls += 1
+                If calls = 1 Then Throw New IOException("network down")
+                Return Task.FromResult(New List(Of CloudFolder) From {New CloudFolder With {.Id = "c1", .Name = "Backups"}})
+            End Function)
+
+        Await node.LoadChildrenAsync()
+        Assert.False(node.IsLoaded)
+        Assert.True(node.HasDummyChild)
+
+        Await node.LoadChildrenAsync()
+        Assert.True(node.IsLoaded)
+        Assert.Equal("Backups", node.Children.Single().DisplayName)
+    End Function
 End Class

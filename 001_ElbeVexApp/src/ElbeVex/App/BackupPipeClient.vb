@@ -12,6 +12,7 @@ Namespace ElbeVex.App
         Private Const EventPipeName As String = "EliteBackupEventPipe"
 
         Private _eventListenerRunning As Boolean = False
+        Private _eventListenerStop As System.Threading.CancellationTokenSource
         Private ReadOnly _eventProcessor As New BackupPipeEventProcessor()
 
         ''' <summary>
@@ -24,9 +25,10 @@ Namespace ElbeVex.App
         }
 
         Public Sub StopEventListener()
-            ' This only clears the flag. The loop notices it at its next check and is not
-            ' interrupted while it waits on a read or connect.
+            ' Cancelling the loop's token also ends a read or connect it waits on, so a later
+            ' StartEventListener never runs beside the old loop.
             _eventListenerRunning = False
+            _eventListenerStop?.Cancel()
         End Sub
 
         ''' <summary>
@@ -502,22 +504,23 @@ Namespace ElbeVex.App
             ' started per running period.
             If _eventListenerRunning Then Return
             _eventListenerRunning = True
+            _eventListenerStop = New System.Threading.CancellationTokenSource()
+            Dim stopToken = _eventListenerStop.Token
 
-            ' The listener runs as a background loop and reconnects for as long as the flag is
-            ' set. Errors are caught inside the loop, so a dropped or missing event pipe only ends
-            ' one pass.
+            ' The listener runs as a background loop and reconnects until its token is cancelled.
+            ' Errors are caught inside the loop, so a dropped or missing event pipe only ends one
+            ' pass.
             Task.Run(Async Function()
-                         While _eventListenerRunning
+                         While Not stopToken.IsCancellationRequested
                              Try
                                  Using pipe As New NamedPipeClientStream(".", EventPipeName, PipeDirection.In, PipeOptions.Asynchronous)
-                                     Await pipe.ConnectAsync(5000)
+                                     Await pipe.ConnectAsync(5000, stopToken)
 
                                      Using reader As New StreamReader(pipe, Encoding.UTF8)
-                                         ' ReadLineAsync blocks until a line arrives. Clearing the
-                                         ' flag therefore takes effect only after the next event
-                                         ' or after the pipe breaks.
-                                         While pipe.IsConnected AndAlso _eventListenerRunning
-                                             Dim msg As String = Await reader.ReadLineAsync()
+                                         ' ReadLineAsync waits until a line arrives or the token
+                                         ' is cancelled.
+                                         While pipe.IsConnected AndAlso Not stopToken.IsCancellationRequested
+                                             Dim msg As String = Await reader.ReadLineAsync(stopToken)
                                              ' A Nothing from ReadLineAsync at end of stream is
                                              ' skipped here, and the loop then ends once
                                              ' IsConnected turns False.

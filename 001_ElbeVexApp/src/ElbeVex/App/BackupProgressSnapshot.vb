@@ -275,8 +275,8 @@ Public Class BackupProgressSnapshot
     End Function
 
     ''' <summary>
-    ''' Example: 3725 s gives "01:02:05" and 125 s gives "02:05". Missing, zero or negative values
-    ''' give "N/A".
+    ''' Example: 3725 s gives "01:02:05", 90000 s gives "25:00:00" and 125 s gives "02:05". Missing,
+    ''' zero or negative values give "N/A".
     ''' </summary>
     Private Shared Function FormatEta(secondsRemaining As Double?) As String
         If Not secondsRemaining.HasValue OrElse secondsRemaining.Value <= 0 Then
@@ -286,7 +286,7 @@ Public Class BackupProgressSnapshot
         Dim span = TimeSpan.FromSeconds(secondsRemaining.Value)
 
         If span.TotalHours >= 1 Then
-            Return span.ToString("hh\:mm\:ss")
+            Return $"{Math.Floor(span.TotalHours):00}:{span:mm\:ss}"
         End If
 
         Return span.ToString("mm\:ss")

@@ -88,7 +88,7 @@ Namespace ElbeVex.App
 
         Public Async Function LoadChildrenAsync() As Task
             ' After the first load, later calls do nothing. The placeholder is cleared before
-            ' fetching.
+            ' fetching and put back when the fetch fails, so the next expand tries again.
             If IsLoaded Then Exit Function
 
             Children.Clear()
@@ -111,6 +111,8 @@ Namespace ElbeVex.App
                     Next
                 End If
             Catch
+                AddDummyChild()
+                Exit Function
             End Try
 
             IsLoaded = True

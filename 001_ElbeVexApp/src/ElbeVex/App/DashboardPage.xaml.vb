@@ -92,7 +92,7 @@ Namespace ElbeVex.App
         ''' full".
         ''' </summary>
         Private Function IsTerminalState(status As String) As Boolean
-            Return status = "Success" OrElse status.StartsWith("Failed") OrElse status = "Cancelled"
+            Return status = "Success" OrElse If(status, "").StartsWith("Failed") OrElse status = "Cancelled"
         End Function
 
         ' Stop the background timer when the page is unloaded

@@ -308,12 +308,13 @@ Partial Public Class GoogleAuthHelper
             .ApplicationName = ApplicationName
         }
 
-            Dim drive As New DriveService(serviceInit)
-            Dim aboutReq = drive.About.Get()
-            aboutReq.Fields = "user(emailAddress)"
+            Using drive As New DriveService(serviceInit)
+                Dim aboutReq = drive.About.Get()
+                aboutReq.Fields = "user(emailAddress)"
 
-            Dim about = Await aboutReq.ExecuteAsync()
-            Return If(about?.User?.EmailAddress, String.Empty)
+                Dim about = Await aboutReq.ExecuteAsync()
+                Return If(about?.User?.EmailAddress, String.Empty)
+            End Using
         Catch ex As Exception
             Debug.WriteLine($"[GoogleAuthHelper] Failed to fetch email for account '{account.AccountId}': {ex.Message}")
             Return String.Empty

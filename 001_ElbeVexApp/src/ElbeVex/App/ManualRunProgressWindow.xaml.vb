@@ -206,9 +206,9 @@ Public Class ManualRunProgressWindow
             _job.LiveLog.Add($"Space Saved:        {spaceSaved:F2}%")
         End If
 
-        ' The elapsed time is counted from when the window was created. Only the hours, minutes
-        ' and seconds are shown, so a run of 26 hours shows as 02:00:00.
-        _job.LiveLog.Add($"Duration:           {elapsed:hh\:mm\:ss}")
+        ' The elapsed time is counted from when the window was created. Whole days count as hours,
+        ' so a run of 26 hours shows as 26:00:00.
+        _job.LiveLog.Add($"Duration:           {Math.Floor(elapsed.TotalHours):00}:{elapsed:mm\:ss}")
         _job.LiveLog.Add("--------------------------------------------------")
     End Sub
 

@@ -133,7 +133,7 @@ Public Class OneDriveOAuthHelper
 
         Try
             If System.IO.File.Exists(cacheFilePath) Then
-                SyncLock cacheFilePath
+                SyncLock String.Intern(cacheFilePath)
                     If System.IO.File.Exists(cacheFilePath) Then
                         System.IO.File.Delete(cacheFilePath)
                     End If
@@ -180,7 +180,7 @@ Public Class OneDriveOAuthHelper
     ''' cache empty.
     ''' </summary>
     Private Shared Sub OnBeforeAccess(args As TokenCacheNotificationArgs, cacheFilePath As String)
-        SyncLock cacheFilePath
+        SyncLock String.Intern(cacheFilePath)
             If System.IO.File.Exists(cacheFilePath) Then
                 Dim data = System.IO.File.ReadAllBytes(cacheFilePath)
                 If data IsNot Nothing AndAlso data.Length > 0 Then
@@ -196,7 +196,7 @@ Public Class OneDriveOAuthHelper
         ' holds this path.
         If args Is Nothing OrElse Not args.HasStateChanged Then Return
 
-        SyncLock cacheFilePath
+        SyncLock String.Intern(cacheFilePath)
             Dim dir = System.IO.Path.GetDirectoryName(cacheFilePath)
             If Not String.IsNullOrWhiteSpace(dir) AndAlso Not System.IO.Directory.Exists(dir) Then
                 System.IO.Directory.CreateDirectory(dir)
@@ -321,8 +321,7 @@ Public Class OneDriveOAuthHelper
             Throw New Exception("Microsoft sign-in did not complete.")
         End If
 
-        ' Blank only when the cache file or the cached account is missing. A failing lookup
-        ' returns the stored email or "Linked Account" instead.
+        ' Blank when the cache file or the cached account is missing, or the lookup fails.
         Dim email As String = Await GetEmailAsync(account)
         If String.IsNullOrWhiteSpace(email) Then
             repo.DeleteAccountByTokenFolderName(account.TokenFolderName)
@@ -364,6 +363,16 @@ Public Class OneDriveOAuthHelper
         If String.IsNullOrWhiteSpace(signedInEmail) Then
             Throw New Exception("Unable to determine the authenticated Microsoft account email.")
         End If
+
+        ' The old sign-in may still be cached beside the new one: any other account is the one
+        ' just signed in, and its tokens are removed.
+        Dim pca As IPublicClientApplication = CreatePublicClientApplication(GetCachePathForAccount(account))
+        For Each cachedAccount In (Await pca.GetAccountsAsync()).ToList()
+            If Not String.Equals(existingEmail, cachedAccount.Username, StringComparison.OrdinalIgnoreCase) Then
+                signedInEmail = cachedAccount.Username
+                Await pca.RemoveAsync(cachedAccount)
+            End If
+        Next
 
         If Not String.Equals(existingEmail, signedInEmail, StringComparison.OrdinalIgnoreCase) Then
             Throw New Exception(
@@ -412,7 +421,7 @@ Public Class OneDriveOAuthHelper
             Return If(accounts IsNot Nothing AndAlso accounts.Any(), accounts.First().Username, String.Empty)
         Catch ex As Exception
             Debug.WriteLine($"[OneDriveOAuthHelper] Failed to retrieve account-specific OneDrive email: {ex.Message}")
-            Return If(account IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(account.Email), account.Email, "Linked Account")
+            Return String.Empty
         End Try
     End Function
 
@@ -494,6 +503,7 @@ Public Class OneDriveOAuthHelper
                 ' Stops the listener whether the request succeeded, failed or timed out, before
                 ' Using disposes it.
                 If listener.IsListening Then listener.Stop()
+                cts.Dispose()
             End Try
         End Using
 

@@ -26,7 +26,7 @@ Namespace ElbeVex.App
                 End If
 
             Catch
-                Close()
+                Dispatcher.Invoke(Sub() Close())
 
             End Try
 

@@ -306,7 +306,7 @@ Partial Public Class TasksPage
                                                      ' below, so this check must stay ahead of the status
                                                      ' copy.
                                                      If (oldStatus.Contains("running") OrElse oldStatus.Contains("snapshot")) AndAlso
-                                                             ((remoteJob.Status = "Success" OrElse remoteJob.Status.StartsWith("Failed")) OrElse remoteJob.Status = "Cancelled") Then
+                                                             ((remoteJob.Status = "Success" OrElse remoteStatus.StartsWith("Failed")) OrElse remoteJob.Status = "Cancelled") Then
                                                          wasRunningAnything = True
                                                      End If
 

@@ -62,9 +62,7 @@ Public Class VssBackup
 
                 ' Find the newly created snapshot path
                 Dim searchQuery = New ObjectQuery($"SELECT * FROM Win32_ShadowCopy WHERE ID = '{shadowID}'")
-                Dim searcher As New ManagementObjectSearcher(scope, searchQuery)
-
-                Using results As ManagementObjectCollection = searcher.Get()
+                Using searcher As New ManagementObjectSearcher(scope, searchQuery), results As ManagementObjectCollection = searcher.Get()
                     For Each obj As ManagementObject In results
                         Dim dev = obj("DeviceObject").ToString()
                         ' Only snapshots whose device path was found are registered, so cleanup
@@ -100,9 +98,7 @@ Public Class VssBackup
             ' Iterates over a copy because entries are removed inside the loop.
             For Each shadowID In _activeSnapshots.ToList() ' Work on copy
                 Dim searchQuery = New ObjectQuery($"SELECT * FROM Win32_ShadowCopy WHERE ID = '{shadowID}'")
-                Dim searcher As New ManagementObjectSearcher(scope, searchQuery)
-
-                Using results As ManagementObjectCollection = searcher.Get()
+                Using searcher As New ManagementObjectSearcher(scope, searchQuery), results As ManagementObjectCollection = searcher.Get()
                     For Each obj As ManagementObject In results
                         obj.Delete()
                         LoggingProvider.LogInfo($"VSS Purged: {shadowID}")

@@ -217,6 +217,8 @@ Namespace ElbeVex.App
                 End If
 
                 EnableEncryptionCheckBox.IsChecked = _job.EnableBackupEncryption
+                ' As after turning compression off: encryption needs the ZIP archive.
+                EnableEncryptionCheckBox.IsEnabled = (_job.CompressionMode = BackupCompressionMode.Zip)
 
                 If _job.EnableBackupEncryption Then
                     EnsureArchivePasswordInitialized()

@@ -177,6 +177,9 @@ Partial Public Class WizardPage_SelectDestination
         GoogleAccountComboBox.Visibility = Visibility.Collapsed
         OneDriveAccountComboBox.Visibility = Visibility.Collapsed
 
+        ' The loaders below fall back to another account when the saved one is gone.
+        Dim savedAccountId = If(_job IsNot Nothing, _job.CloudAccountId, Nothing)
+
         If _selectedProvider = ProviderType.GoogleDrive Then
             GoogleDriveRadioButton.IsChecked = True
             AccountSelectionLabel.Text = "Select Google Account"
@@ -194,8 +197,10 @@ Partial Public Class WizardPage_SelectDestination
         CreateFolderButton.Width = 120
         SuccessBannerTextBlock.Text = "Destination verified and linked."
 
-        ' If we have an existing ID from edit mode, show the success banner right away
-        If Not String.IsNullOrWhiteSpace(ExistingDestinationId) Then
+        ' If we have an existing ID from edit mode and its account is still selected, show the
+        ' success banner right away; a folder of another account must be browsed again.
+        If Not String.IsNullOrWhiteSpace(ExistingDestinationId) AndAlso
+           String.Equals(savedAccountId, If(_job IsNot Nothing, _job.CloudAccountId, Nothing), StringComparison.OrdinalIgnoreCase) Then
             ' Placeholder folder for edit mode. It carries only the saved Id and path, so IsValid
             ' passes without browsing again. Name is display text only and does not come from the
             ' cloud.
