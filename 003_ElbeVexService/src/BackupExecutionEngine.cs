@@ -195,6 +195,7 @@ namespace ElbeVex.Service
                     await signalCompletion.Invoke(job.Name, job.JobId, false, 0, 0, "Cancelled by user.", true);
                     return;
                 }
+
                 if (!readiness.IsReady)
                 {
                     var isAuthFailure = readiness.FailureInfo.Category == BackupFailureCategory.AuthenticationRequired;
