@@ -201,14 +201,13 @@ namespace ElbeVex.Service
                     var isAuthFailure = readiness.FailureInfo.Category == BackupFailureCategory.AuthenticationRequired;
                     var terminalStatus = isAuthFailure ? "Failed" : "Deferred";
                     var terminalPhase = isAuthFailure ? "FAILED_PREFLIGHT" : "DEFERRED_PREFLIGHT";
-                    var recordAsFailure = isAuthFailure;
 
                     sessionLogger.LogStep(terminalPhase);
                     sessionLogger.LogGeneralFailure(readiness.Message);
                     sessionLogger.SetStatus(terminalStatus.ToUpperInvariant());
-                    updateJobStatus?.Invoke(jobId, terminalStatus, null, readiness.Message, recordAsFailure, 0, -1);
+                    updateJobStatus?.Invoke(jobId, terminalStatus, null, readiness.Message, isAuthFailure, 0, -1);
                     progressOrchestrator.ReportTerminal(terminalStatus, readiness.Message, 0, 0);
-                    if (recordAsFailure)
+                    if (isAuthFailure)
                     {
                         await NotifySupportOfBackupFailureAsync(job, jobStartedAt, readiness.Message, readiness.Exception, sessionLogger.GetRecentExcerpt(maxLines: 30));
                     }
@@ -273,7 +272,7 @@ namespace ElbeVex.Service
             var sanitizedJobName = SanitizePathSegment(job.Name);
             var destinationRunFolderName = destinationTimestamp + "_" + sanitizedJobName;
             var destinationZipFileName = destinationRunFolderName + ".zip";
-            var legacyVssLink = null as string;
+            string? legacyVssLink = null;
             var vssBindings = new List<VssSourceBinding>();
             long finalTransferSize = 0;
             long sourceSizeAccumulated = 0;
@@ -498,8 +497,7 @@ namespace ElbeVex.Service
             {
                 sessionLogger.LogGeneralFailure("Cancelled by user.");
                 sessionLogger.SetStatus("CANCELLED");
-                var cancelledPercent = progressOrchestrator.CurrentPercent;
-                updateJobStatus?.Invoke(jobId, "Cancelled", null, "Cancelled by user.", false, cancelledPercent, -1);
+                updateJobStatus?.Invoke(jobId, "Cancelled", null, "Cancelled by user.", false, progressOrchestrator.CurrentPercent, -1);
                 progressOrchestrator.ReportTerminal("Cancelled", "Cancelled by user.", finalTransferSize, sourceSizeAccumulated);
                 await signalCompletion.Invoke(job.Name, job.JobId, false, finalTransferSize, sourceSizeAccumulated, "Cancelled by user.", true);
             }
@@ -795,8 +793,7 @@ namespace ElbeVex.Service
             for (int attempt = 1; attempt <= 3; attempt++)
             {
                 cancellationToken.ThrowIfCancellationRequested();
-                var isReady = await cloud.IsReadyAsync();
-                if (isReady)
+                if (await cloud.IsReadyAsync())
                 {
                     return CloudReadinessResult.Ready();
                 }
