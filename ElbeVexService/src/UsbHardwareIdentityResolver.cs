@@ -61,11 +61,11 @@ WHERE Dependent LIKE '%DeviceID=""{escaped}""%'";
         using var searcher = NewSearcher(query);
         using var results = searcher.Get();
 
-        foreach (var obj in results)
+        foreach (var association in results)
         {
             try
             {
-                var antecedent = obj["Antecedent"]?.ToString();
+                var antecedent = association["Antecedent"]?.ToString();
                 if (string.IsNullOrWhiteSpace(antecedent))
                     continue;
 
@@ -93,11 +93,11 @@ WHERE Dependent LIKE '%DeviceID=""{escaped}""%'";
         using var searcher = NewSearcher(query);
         using var results = searcher.Get();
 
-        foreach (var obj in results)
+        foreach (var association in results)
         {
             try
             {
-                var antecedent = obj["Antecedent"]?.ToString();
+                var antecedent = association["Antecedent"]?.ToString();
                 if (string.IsNullOrWhiteSpace(antecedent))
                     continue;
 
@@ -126,11 +126,11 @@ WHERE DeviceID = ""{escaped}""";
         using var searcher = NewSearcher(query);
         using var results = searcher.Get();
 
-        foreach (var o in results)
+        foreach (var diskDrive in results)
         {
             try
             {
-                var pnp = o["PNPDeviceID"]?.ToString();
+                var pnp = diskDrive["PNPDeviceID"]?.ToString();
                 if (!string.IsNullOrWhiteSpace(pnp))
                     return pnp;
             }
