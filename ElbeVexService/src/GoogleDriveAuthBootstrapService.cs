@@ -44,8 +44,8 @@ namespace ElbeVex.Service
                 var flow = GoogleOAuthFlowFactory.CreateFlow(stream, GetBootstrapTokenDirectory());
 
                 var request = flow.CreateAuthorizationCodeRequest("http://localhost:8080/");
-                var builder = request.Build();
-                return Task.FromResult(builder.ToString());
+                var authUrl = request.Build();
+                return Task.FromResult(authUrl.ToString());
             }
             catch (Exception ex)
             {
