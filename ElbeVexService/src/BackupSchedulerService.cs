@@ -76,7 +76,7 @@ namespace ElbeVex.Service
 
                         if (ShouldRunJob(job, now, isReady, networkJustRestored))
                         {
-                            // 🎯 Guardian Check A: Is this specific job already tagged as running by a thread?
+                            // Is this specific job already tagged as running by a thread?
                             if (!_activeJobRegistry.TryAdd(job.JobId, 0))
                             {
                                 continue; // Skip if another thread already holds it
@@ -258,7 +258,7 @@ namespace ElbeVex.Service
         {
             if (job.Schedule == null) return false;
 
-            // Absolute Guardian Check B: Check synchronous dictionary state before step processing
+            // Check synchronous dictionary state before step processing
             if (_activeJobRegistry.ContainsKey(job.JobId)) return false;
 
             var scheduledToday = DateTime.Today.Add(job.Schedule.RunTime.TimeOfDay);
