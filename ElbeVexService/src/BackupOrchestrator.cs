@@ -23,7 +23,7 @@ namespace ElbeVex.Service
 
         private readonly Channel<JobCompletedEvent> _completionChannel;
         private readonly Channel<JobProgressEvent> _progressChannel;
-        private readonly ConcurrentDictionary<Guid, ManualRunContext> _manualRunCancellationTokens = new();
+        private readonly ConcurrentDictionary<Guid, ManualRunContext> _manualRunContexts = new();
 
         public BackupOrchestrator(
             ILogger<BackupOrchestrator> logger,
@@ -132,7 +132,7 @@ namespace ElbeVex.Service
                 return false;
             }
 
-            if (_manualRunCancellationTokens.TryGetValue(parsedJobId, out var context))
+            if (_manualRunContexts.TryGetValue(parsedJobId, out var context))
             {
                 var cts = context.CancellationSource;
                 if (!cts.IsCancellationRequested)
@@ -237,12 +237,12 @@ namespace ElbeVex.Service
 
         private bool TryRegisterManualJobCancellation(Guid jobId, ManualRunContext context)
         {
-            return _manualRunCancellationTokens.TryAdd(jobId, context);
+            return _manualRunContexts.TryAdd(jobId, context);
         }
 
         private bool TryUnregisterManualJobCancellation(Guid jobId)
         {
-            if (_manualRunCancellationTokens.TryRemove(jobId, out var removed))
+            if (_manualRunContexts.TryRemove(jobId, out var removed))
             {
                 try
                 {
