@@ -288,7 +288,7 @@ Namespace ElbeVex.App
             End If
 
             ' ── Determine whether and how the backup should be encrypted ──────
-            Dim encryptManifestSidecar As Boolean = False
+            Dim enableBackupEncryption As Boolean = False
             Dim archiveEncMode As BackupEncryptionMode = BackupEncryptionMode.None
             Dim archivePw As String = Nothing
 
@@ -296,7 +296,7 @@ Namespace ElbeVex.App
             ' inside the RUN_JOB payload. It is set only for Aes256Zip. Otherwise it stays Nothing
             ' and is left out of the JSON.
             If matched.EnableBackupEncryption Then
-                encryptManifestSidecar = True
+                enableBackupEncryption = True
 
                 archiveEncMode = matched.ArchiveEncryptionMode
 
@@ -327,7 +327,7 @@ Namespace ElbeVex.App
             Dim payload = New With {
                 .JobId = jobId,
                 .SourcePathOverride = vssSnapshotPath,
-                .EnableBackupEncryption = encryptManifestSidecar,
+                .EnableBackupEncryption = enableBackupEncryption,
                 .ArchiveEncryptionMode = archiveEncMode,
                 .ArchivePassword = archivePw
             }
