@@ -178,7 +178,7 @@ Namespace ElbeVex.App
                     Return
                 End If
 
-                Dim hasActiveJobRunning As Boolean = False
+                Dim hasRunJustEnded As Boolean = False
 
                 UpdateIpcStatus(True)
 
@@ -193,7 +193,7 @@ Namespace ElbeVex.App
                                                  ' meaning a run has just ended; this flag triggers
                                                  ' the snapshot cleanup below.
                                                  If IsActiveState(uiJob.Status) AndAlso IsTerminalState(srvJob.Status) Then
-                                                     hasActiveJobRunning = True
+                                                     hasRunJustEnded = True
                                                  End If
 
                                                  Dim normalizedStatus = If(srvJob.Status, "")
@@ -277,7 +277,7 @@ Namespace ElbeVex.App
                 ' Token checks run only after the service answered.
                 Await SyncCloudStatusesAsync()
 
-                If hasActiveJobRunning Then
+                If hasRunJustEnded Then
                     ' Runs on the thread pool, after the list has been updated, so the UI thread
                     ' stays free.
                     Await Task.Run(Sub() VssBackup.CleanupSnapshots())
