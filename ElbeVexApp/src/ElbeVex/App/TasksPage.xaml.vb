@@ -90,25 +90,25 @@ Partial Public Class TasksPage
     Private Function IsActiveExecutionStatus(status As String) As Boolean
         If String.IsNullOrWhiteSpace(status) Then Return False
 
-        Dim Raw = status.Trim().ToLowerInvariant()
+        Dim loweredStatus = status.Trim().ToLowerInvariant()
 
         ' TERMINAL STATES: Only these allow a job to be "Unlocked" for another manual run.
-        If Raw = "success" OrElse Raw = "cancelled" OrElse Raw.StartsWith("failed") Then Return False
+        If loweredStatus = "success" OrElse loweredStatus = "cancelled" OrElse loweredStatus.StartsWith("failed") Then Return False
 
         ' DEFERRED STATES: We consider deferred jobs "Inactive/Waiting" for manual purposes, 
         ' or at least not "Running". This allows the user to cancel a deferred run.
-        If Raw.Contains("deferred") OrElse Raw.Contains("license") Then Return False
+        If loweredStatus.Contains("deferred") OrElse loweredStatus.Contains("license") Then Return False
 
         ' IDLE / None
-        If Raw = "idle" OrElse Raw = "vss error" Then Return False
+        If loweredStatus = "idle" OrElse loweredStatus = "vss error" Then Return False
 
         ' ACTIVE STATES
-        If Raw.Contains("running") OrElse Raw.Contains("snapshot") OrElse
-                Raw.Contains("initializ") OrElse Raw.Contains("prepar") OrElse
-                Raw.Contains("stag") OrElse Raw.Contains("cancell") OrElse
-                Raw.Contains("compress") OrElse Raw.Contains("upload") OrElse
-                Raw.Contains("retry") OrElse Raw.Contains("copying") OrElse
-                Raw.Contains("local copy") Then Return True
+        If loweredStatus.Contains("running") OrElse loweredStatus.Contains("snapshot") OrElse
+                loweredStatus.Contains("initializ") OrElse loweredStatus.Contains("prepar") OrElse
+                loweredStatus.Contains("stag") OrElse loweredStatus.Contains("cancell") OrElse
+                loweredStatus.Contains("compress") OrElse loweredStatus.Contains("upload") OrElse
+                loweredStatus.Contains("retry") OrElse loweredStatus.Contains("copying") OrElse
+                loweredStatus.Contains("local copy") Then Return True
 
         Return False
     End Function
