@@ -36,10 +36,10 @@ Partial Public Class BackupJobWizard
     Public Sub New(existingJob As BackupJob)
         InitializeComponent()
         'duplicate the object to avoid unwanted changes to the real one
-        Dim JobsString = JsonConvert.SerializeObject(existingJob)
+        Dim jobJson = JsonConvert.SerializeObject(existingJob)
         ' The JSON round trip gives a separate copy, so wizard edits and a cancelled wizard leave
         ' existingJob untouched. Only members that survive serialization carry over.
-        NewJob = JsonConvert.DeserializeObject(Of BackupJob)(JobsString)
+        NewJob = JsonConvert.DeserializeObject(Of BackupJob)(jobJson)
         NavigateToPage(New WizardPage_SelectBackupType(NewJob))
     End Sub
 
