@@ -208,12 +208,10 @@ Public Class CloudDestinationWorkflowService
         currentCloudAccountId,
         onGoogleAccountsMayHaveChanged).ConfigureAwait(True)
 
-        Dim result As CloudDestinationWorkflowResult = Await CreateDestinationFolderForPreparedProviderAsync(
+        Return Await CreateDestinationFolderForPreparedProviderAsync(
         provider,
         folderName,
         prepared.CloudAccountId).ConfigureAwait(True)
-
-        Return result
     End Function
 
     ''' <summary>
