@@ -58,8 +58,7 @@ Namespace ElbeVex.App
                 ' FileShare.ReadWrite is key for reading the logs while the app is running
                 Using fs As New FileStream(fullPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     Using sr As New StreamReader(fs)
-                        Dim content As String = sr.ReadToEnd()
-                        txtLogViewer.Text = content
+                        txtLogViewer.Text = sr.ReadToEnd()
 
                         ' Auto-scroll to bottom
                         txtLogViewer.ScrollToEnd()
