@@ -69,13 +69,11 @@ Namespace ElbeVex.App
             ' path "Elite Backups".
             Dim relNormalized As String = selectedPath.TrimEnd("\"c)
 
-            Dim rel As String
             ' Selecting the drive root itself gives equal lengths and an empty relative path.
             If relNormalized.Length > rootNormalized.Length Then
                 ' strip root chars and any leading backslashes
                 Dim tail As String = relNormalized.Substring(rootNormalized.Length)
-                rel = tail.TrimStart("\"c)
-                job.LocalRelativePath = rel
+                job.LocalRelativePath = tail.TrimStart("\"c)
             Else
                 job.LocalRelativePath = String.Empty
             End If
