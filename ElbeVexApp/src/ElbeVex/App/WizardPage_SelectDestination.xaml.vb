@@ -47,7 +47,7 @@ Partial Public Class WizardPage_SelectDestination
     Private _isUiInitialized As Boolean = False
 
     ''' <summary>
-    ''' Context: This is the constructor for the destination wizard page.
+    ''' This is the constructor for the destination wizard page.
     ''' It loads the page into memory and sets up initial values before any handler reads them.
     ''' </summary>
     Public Sub New(job As BackupJob)
@@ -63,7 +63,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Checks if the user has actually picked a valid destination before letting them move to the next page.
+    ''' Checks if the user has actually picked a valid destination before letting them move to the next page.
     ''' </summary>
     Public Function IsValid() As Boolean Implements IWizardPage.IsValid
         ' A local destination needs only the path stored on the job. _selectedFolder is not
@@ -98,7 +98,7 @@ Partial Public Class WizardPage_SelectDestination
     End Function
 
     ''' <summary>
-    ''' Context: Locks the user's cloud destination choice into the job settings so it can be saved.
+    ''' Locks the user's cloud destination choice into the job settings so it can be saved.
     ''' </summary>
     Public Sub SyncToJob() Implements IWizardPage.SyncToJob
         If _job Is Nothing Then Return
@@ -119,7 +119,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Tells the main wizard window to re-check if the 'Next' button should be turned on or off.
+    ''' Tells the main wizard window to re-check if the 'Next' button should be turned on or off.
     ''' </summary>
     Private Sub NotifyWizard()
         ' Every handler that calls this also writes _selectedFolder and the provider to the job.
@@ -136,7 +136,7 @@ Partial Public Class WizardPage_SelectDestination
     Public Property ExistingProvider As ProviderType = ProviderType.GoogleDrive
 
     ''' <summary>
-    ''' Context: Fires up when the user actually sees the page on their screen. It sets up the correct cloud choice buttons and remembers what the user picked before if they are editing an existing plan.
+    ''' Fires up when the user actually sees the page on their screen. It sets up the correct cloud choice buttons and remembers what the user picked before if they are editing an existing plan.
     ''' </summary>
     Private Sub WizardPage_SelectDestination_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' Handlers check this flag and return early while it is False. Setting IsChecked on the
@@ -162,7 +162,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Prepares the page for cloud uploads by hiding the computer folder section and showing the cloud provider list.
+    ''' Prepares the page for cloud uploads by hiding the computer folder section and showing the cloud provider list.
     ''' </summary>
     Private Sub InitializeCloudMode()
         StepTitleTextBlock.Text = "Step 3: Choose Destination"
@@ -219,7 +219,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Prepares the page for computer folder backups by hiding the cloud-only options and selecting the right radio buttons.
+    ''' Prepares the page for computer folder backups by hiding the cloud-only options and selecting the right radio buttons.
     ''' </summary>
     Private Sub InitializeLocalMode()
         StepTitleTextBlock.Text = "Step 3: Choose Destination"
@@ -256,7 +256,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Pulls all connected Google accounts and puts them in the dropdown. If a preferred ID is given, like in edit mode, it selects that one automatically.
+    ''' Pulls all connected Google accounts and puts them in the dropdown. If a preferred ID is given, like in edit mode, it selects that one automatically.
     ''' </summary>
     Private Sub LoadGoogleAccountsIntoDropdown(Optional preferredAccountId As String = Nothing)
         Dim accounts = _cloudAccountRepository.GetActiveAccountsByProvider(ProviderType.GoogleDrive)
@@ -319,7 +319,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Pulls all connected OneDrive accounts into the dropdown. It selects the best matching account for the current setup.
+    ''' Pulls all connected OneDrive accounts into the dropdown. It selects the best matching account for the current setup.
     ''' </summary>
     Private Sub LoadOneDriveAccountsIntoDropdown(Optional preferredAccountId As String = Nothing)
         Dim accounts = _cloudAccountRepository.GetActiveAccountsByProvider(ProviderType.OneDrive)
@@ -380,7 +380,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Turns the browse button on or off. Computer folders can always be picked, but cloud folders need an account first.
+    ''' Turns the browse button on or off. Computer folders can always be picked, but cloud folders need an account first.
     ''' </summary>
     Private Sub UpdateCreateFolderAvailability()
         ' Local backup can always browse for a local folder
@@ -398,7 +398,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Clears out the saved cloud folder choice and hides the success message when the user picks a different cloud account.
+    ''' Clears out the saved cloud folder choice and hides the success message when the user picks a different cloud account.
     ''' </summary>
     Private Sub ResetSelectedCloudFolder()
         ' The job's folder fields are cleared as well as the field, so a later SyncToJob cannot
@@ -414,7 +414,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Opens a window where the user can browse their hard drives and pick exactly one computer folder for local backups.
+    ''' Opens a window where the user can browse their hard drives and pick exactly one computer folder for local backups.
     ''' </summary>
     Private Sub SelectLocalDestinationFolder()
         Try
@@ -464,7 +464,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Opens a setup window where the user types a NAS/network share path and optional credentials the Windows Service should use later.
+    ''' Opens a setup window where the user types a NAS/network share path and optional credentials the Windows Service should use later.
     ''' </summary>
     Private Sub UseNetworkPathButton_Click(sender As Object, e As RoutedEventArgs)
         Try
@@ -536,7 +536,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Takes the picked computer folder, saves its details into the job plan, and turns on the green success checkmark.
+    ''' Takes the picked computer folder, saves its details into the job plan, and turns on the green success checkmark.
     ''' </summary>
     Private Sub ApplyLocalDestination(selectedPath As String)
         ' With no job, nothing is stored and the UI is not updated.
@@ -594,7 +594,7 @@ Partial Public Class WizardPage_SelectDestination
     End Function
 
     ''' <summary>
-    ''' Context: Handles what happens when you pick a different Google account in the dropdown. It groups things up based on what you chose.
+    ''' Handles what happens when you pick a different Google account in the dropdown. It groups things up based on what you chose.
     ''' </summary>
     Private Sub GoogleAccountComboBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         If Not _isUiInitialized Then Return
@@ -627,7 +627,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Handles what happens when you pick a different OneDrive account in the dropdown. It groups things up based on what you chose.
+    ''' Handles what happens when you pick a different OneDrive account in the dropdown. It groups things up based on what you chose.
     ''' </summary>
     Private Sub OneDriveAccountComboBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         If Not _isUiInitialized Then Return
@@ -660,7 +660,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Takes the result of a successful browse action, saves the chosen cloud folder, and shows a big green success message.
+    ''' Takes the result of a successful browse action, saves the chosen cloud folder, and shows a big green success message.
     ''' </summary>
     Private Sub ApplyCloudDestinationResult(result As CloudDestinationWorkflowResult)
         ' This throws before the job null check. Thrown inside HandleCloudFolderFlowAsync, it
@@ -694,7 +694,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Switches between the computer folder setup and the cloud provider setup depending on which radio button the user clicks.
+    ''' Switches between the computer folder setup and the cloud provider setup depending on which radio button the user clicks.
     ''' </summary>
     Private Sub Provider_Checked(sender As Object, e As RoutedEventArgs)
         Dim rb = TryCast(sender, RadioButton)
@@ -754,7 +754,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Cleans up a cloud folder path into a standard format so it looks consistent. It fixes slashes and trims leftovers.
+    ''' Cleans up a cloud folder path into a standard format so it looks consistent. It fixes slashes and trims leftovers.
     ''' </summary>
     Private Shared Function NormalizeCloudRelativePath(relativePath As String) As String
         If String.IsNullOrWhiteSpace(relativePath) Then
@@ -772,7 +772,7 @@ Partial Public Class WizardPage_SelectDestination
     End Function
 
     ''' <summary>
-    ''' Context: Runs when a browse button is clicked. Local backups open the computer folder picker, cloud backups open the cloud folder browser.
+    ''' Runs when a browse button is clicked. Local backups open the computer folder picker, cloud backups open the cloud folder browser.
     ''' </summary>
     Private Async Sub CreateFolderButton_Click(sender As Object, e As RoutedEventArgs)
         ' BrowseLocalButton shares this handler with CreateFolderButton, so the mode decides which
@@ -786,7 +786,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Context: Opens the cloud folder browser for the selected linked account and applies the folder the user picks.
+    ''' Opens the cloud folder browser for the selected linked account and applies the folder the user picks.
     ''' </summary>
     Private Async Function HandleCloudFolderFlowAsync() As Task
         Try
