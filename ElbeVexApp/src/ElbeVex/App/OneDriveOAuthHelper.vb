@@ -461,12 +461,11 @@ Public Class OneDriveOAuthHelper
         Dim authCode As String = String.Empty
 
         ' 1. Listen on the local redirect URI
-        Dim listenUri As String = "http://localhost:8080/authorize/"
         Using listener As New HttpListener()
 
             Try
                 ' HttpListener prefixes must end with "/", and this one must match RedirectUri.
-                listener.Prefixes.Add(listenUri)
+                listener.Prefixes.Add(RedirectUri)
                 listener.Start()
             Catch ex As HttpListenerException
                 Throw New Exception($"Could not start local listener on port 8080: {ex.Message}")
