@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports ElbeVex.App.ElbeVex.App
 Imports ElbeVex.Core
 Imports Xunit
 

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports ElbeVex.App.ElbeVex.App
 Imports ElbeVex.Core
 Imports Xunit
 

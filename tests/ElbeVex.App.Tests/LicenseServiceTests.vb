@@ -1,5 +1,4 @@
 Imports System.IO
-Imports ElbeVex.App.ElbeVex.App
 Imports Xunit
 
 ''' <summary>Saves the licence files of the shared data folder, removes them, and puts them back on Dispose.</summary>

@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.IO.Pipes
 Imports System.Text
 Imports System.Threading
-Imports ElbeVex.App.ElbeVex.App
 Imports ElbeVex.Core
 Imports Newtonsoft.Json
 Imports Xunit

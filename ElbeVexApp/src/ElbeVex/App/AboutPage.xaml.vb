@@ -1,4 +1,3 @@
-Namespace ElbeVex.App
 Public Class AboutPage
     Inherits Page
 
@@ -14,4 +13,3 @@ Public Class AboutPage
     End Sub
 
 End Class
-End Namespace

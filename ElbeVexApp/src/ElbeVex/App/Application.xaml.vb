@@ -1,10 +1,7 @@
-Imports ElbeVex.App.ElbeVex.App
 Imports ElbeVex.Core
 Imports Microsoft.Win32
 Imports System.Threading
 Imports System.Windows
-
-Namespace ElbeVex.App
 
 Public Class Application
     Inherits System.Windows.Application
@@ -551,5 +548,3 @@ Public Class Application
     End Function
 
 End Class
-
-End Namespace

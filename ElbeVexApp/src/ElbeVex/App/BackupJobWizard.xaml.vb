@@ -2,11 +2,9 @@ Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Threading
-Imports ElbeVex.App.ElbeVex.App
 Imports ElbeVex.Core
 Imports Newtonsoft.Json
 
-Namespace ElbeVex.App
 Partial Public Class BackupJobWizard
     ' This property will hold the data as we build it.
     Public Property NewJob As BackupJob
@@ -188,4 +186,3 @@ Partial Public Class BackupJobWizard
         End Try
     End Sub
 End Class
-End Namespace

@@ -6,7 +6,6 @@ Imports System.Windows.Threading
 Imports ElbeVex.Core
 Imports Newtonsoft.Json
 
-Namespace ElbeVex.App
 ''' <summary>
 ''' Turns JSON messages from the backup service into job and snapshot updates. The updates run on
 ''' the WPF UI thread via Dispatcher.Invoke, which blocks the caller until the UI has applied them.
@@ -268,4 +267,3 @@ Public Class BackupPipeEventProcessor
         Return String.Empty
     End Function
 End Class
-End Namespace

@@ -3,7 +3,6 @@ Imports System.ComponentModel
 Imports System.Collections.Concurrent
 Imports ElbeVex.Core
 
-Namespace ElbeVex.App
 ''' <summary>
 ''' Centralizes progress displayed for a specific backup job so that
 ''' multiple UI layers can stay in sync without re-deriving state.
@@ -377,4 +376,3 @@ Public NotInheritable Class BackupProgressSnapshotStore
         job.DisplayProgressValue = snapshot.TargetProgressValue
     End Sub
 End Class
-End Namespace

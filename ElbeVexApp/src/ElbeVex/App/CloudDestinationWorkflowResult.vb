@@ -1,6 +1,5 @@
 Imports ElbeVex.Core
 
-Namespace ElbeVex.App
 Public Class CloudProviderPreparationResult
     Public Property Provider As ProviderType
     ''' <summary>
@@ -17,4 +16,3 @@ Public Class CloudDestinationWorkflowResult
     ''' </summary>
     Public Property Folder As CloudFolder
 End Class
-End Namespace

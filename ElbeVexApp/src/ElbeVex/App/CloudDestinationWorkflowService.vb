@@ -1,6 +1,5 @@
 Imports ElbeVex.Core
 
-Namespace ElbeVex.App
 ''' <summary>
 ''' Prepares a OneDrive or Google Drive destination, then lists or creates its folders. Awaits keep
 ''' the captured context so that sign-in flows and callers stay on the UI thread.
@@ -288,4 +287,3 @@ Public Class CloudDestinationWorkflowService
 
 
 End Class
-End Namespace

@@ -1,6 +1,5 @@
 Imports System.Management
 
-Namespace ElbeVex.App
 ''' <summary>
 ''' Maps a drive root to its disk's PnP device ID by walking WMI associations: logical disk, then
 ''' partition, then disk drive.
@@ -167,4 +166,3 @@ Friend NotInheritable Class DriveLetterHardwareIdResolver
         Return rawValue.Replace("\\", "\")
     End Function
 End Class
-End Namespace

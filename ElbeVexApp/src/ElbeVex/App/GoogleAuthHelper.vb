@@ -11,7 +11,6 @@ Imports Google.Apis.Drive.v3
 Imports Google.Apis.Services
 Imports Google.Apis.Util.Store
 
-Namespace ElbeVex.App
 Partial Public Class GoogleAuthHelper
 
     Private Const ApplicationName As String = "ElbeVex"
@@ -388,4 +387,3 @@ Partial Public Class GoogleAuthHelper
         Return "<html><head><title>Sign-in Cancelled</title><style>body { font-family: 'Segoe UI', Tahoma, sans-serif; display: flex; justify-content: center; align-items: center; height: 100vh; margin: 0; background-color: #f8fafc; }.card { text-align: center; background: white; padding: 42px 36px; border-radius: 16px; box-shadow: 0 20px 25px -5px rgba(0,0,0,0.1); max-width: 480px; border-top: 8px solid #F36F21; }h1 { color: #1e293b; font-size: 24px; margin-bottom: 12px; } p { color: #64748b; font-size: 15px; line-height: 1.6; margin: 8px 0; }</style></head><body><div class='card'><h1>Sign-in Cancelled</h1><p>No changes were made to your Google Drive account link.</p><p>You can close this browser window and return to ElbeVex.</p></div></body></html>"
     End Function
 End Class
-End Namespace

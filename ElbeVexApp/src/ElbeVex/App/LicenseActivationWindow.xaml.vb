@@ -6,7 +6,6 @@ Imports System.Windows.Media
 Imports System.Threading.Tasks
 Imports ElbeVex.Core
 
-Namespace ElbeVex.App
 ''' <summary>
 ''' This dialog runs three steps: check the key, then either reactivate or collect the user's
 ''' details for first activation.
@@ -269,4 +268,3 @@ Public Class LicenseActivationWindow
 
 
 End Class
-End Namespace

@@ -2,7 +2,6 @@ Imports System.Globalization
 Imports System.IO
 Imports ElbeVex.Core
 
-Namespace ElbeVex.App
 Public NotInheritable Class LicenseExpiryReminderService
     Private Const ReminderWindowDays As Integer = 7
     Private Const ReminderStateFileName As String = "license.reminder.state"
@@ -123,4 +122,3 @@ Public NotInheritable Class LicenseExpiryReminderService
         Return Path.Combine(appDataPath, ReminderStateFileName)
     End Function
 End Class
-End Namespace

@@ -2,7 +2,6 @@ Imports ElbeVex.Core
 Imports System.Windows
 Imports System.Windows.Controls
 
-Namespace ElbeVex.App
 Partial Public Class LicensePage
     Inherits Page
 
@@ -226,4 +225,3 @@ Partial Public Class LicensePage
     End Function
 
 End Class
-End Namespace

@@ -8,7 +8,6 @@ Imports Newtonsoft.Json.Linq
 Imports Microsoft.Win32
 Imports ElbeVex.Core
 
-Namespace ElbeVex.App
 Public Class LicenseService
     Private Shared ReadOnly ApiBaseUrl As String = "https://licensing.example"
     Private Shared ReadOnly AppDataFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "ElbeVex")
@@ -363,4 +362,3 @@ Public Class LicenseService
         }
     End Function
 End Class
-End Namespace

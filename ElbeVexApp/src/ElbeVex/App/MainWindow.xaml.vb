@@ -5,7 +5,6 @@ Imports System.Windows.Controls
 Imports ElbeVex.Core
 Imports TrayToolTipIcon = System.Windows.Forms.ToolTipIcon
 
-Namespace ElbeVex.App
 Partial Public Class MainWindow
 
     ''' <summary>
@@ -214,4 +213,3 @@ Partial Public Class MainWindow
 
 
 End Class
-End Namespace

@@ -4,7 +4,6 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Threading
 
-Namespace ElbeVex.App
 Public Class ManualRunProgressWindow
     Private ReadOnly _job As Core.BackupJob
     Private ReadOnly _viewModel As ManualRunProgressViewModel
@@ -283,4 +282,3 @@ Public Class ManualRunProgressWindow
         End Try
     End Sub
 End Class
-End Namespace

@@ -1,6 +1,5 @@
 Imports System.Threading
 
-Namespace ElbeVex.App
 ''' <summary>
 ''' Keeps at most one browser sign-in attempt registered. Starting a new attempt cancels and
 ''' disposes whichever one it replaces.
@@ -192,4 +191,3 @@ Friend Module OAuthFlowCoordinator
                lower.Contains("sign-in was cancelled")
     End Function
 End Module
-End Namespace

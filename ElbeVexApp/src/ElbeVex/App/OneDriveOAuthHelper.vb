@@ -5,7 +5,6 @@ Imports System.Threading
 Imports Microsoft.Identity.Client
 Imports ElbeVex.Core
 
-Namespace ElbeVex.App
 ''' <summary>
 ''' Shared-only helper with two families of methods. The account-independent ones use one cache file
 ''' at the data root. The CloudAccount overloads use a file in that account's own token folder.
@@ -510,4 +509,3 @@ Public Class OneDriveOAuthHelper
     End Function
 
 End Class
-End Namespace

@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Windows
 Imports System.Windows.Controls
 Imports ElbeVex.Core
-Namespace ElbeVex.App
 Partial Public Class RestorePage
     Inherits Page
 
@@ -176,4 +175,3 @@ Partial Public Class RestorePage
 #End Region
 
 End Class
-End Namespace

@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports System.Windows.Threading
 Imports ElbeVex.Core
-Namespace ElbeVex.App
 ''' <summary>
 ''' Shows the live state of one job's manual run. It forwards the text from a shared progress
 ''' snapshot and eases the progress bar toward the snapshot's target. Dispose it to detach from the
@@ -160,4 +159,3 @@ Public Class ManualRunProgressViewModel
         End If
     End Sub
 End Class
-End Namespace

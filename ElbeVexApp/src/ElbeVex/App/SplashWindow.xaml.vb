@@ -1,48 +1,44 @@
 Imports System.Windows
 Imports System.Windows.Media.Animation
 
-Namespace ElbeVex.App
+Public Class SplashWindow
 
-    Public Class SplashWindow
+    ''' <summary>
+    ''' Brings the borderless splash to the front once it has first drawn.
+    ''' </summary>
+    Protected Overrides Sub OnContentRendered(e As EventArgs)
+        MyBase.OnContentRendered(e)
+        Activate()
+    End Sub
 
-        ''' <summary>
-        ''' Brings the borderless splash to the front once it has first drawn.
-        ''' </summary>
-        Protected Overrides Sub OnContentRendered(e As EventArgs)
-            MyBase.OnContentRendered(e)
-            Activate()
-        End Sub
+    ''' <summary>
+    ''' Can be called from any thread. If the fade cannot run, the window closes at once.
+    ''' </summary>
+    Public Sub SafeClose()
 
-        ''' <summary>
-        ''' Can be called from any thread. If the fade cannot run, the window closes at once.
-        ''' </summary>
-        Public Sub SafeClose()
+        Try
+            If Dispatcher.CheckAccess() Then
+                FadeAndClose()
+            Else
+                Dispatcher.Invoke(Sub() FadeAndClose())
+            End If
 
-            Try
-                If Dispatcher.CheckAccess() Then
-                    FadeAndClose()
-                Else
-                    Dispatcher.Invoke(Sub() FadeAndClose())
-                End If
+        Catch
+            Dispatcher.Invoke(Sub() Close())
 
-            Catch
-                Dispatcher.Invoke(Sub() Close())
+        End Try
 
-            End Try
+    End Sub
 
-        End Sub
+    Private Sub FadeAndClose()
 
-        Private Sub FadeAndClose()
+        Dim storyboard = CType(Resources("FadeOutStoryboard"), Storyboard)
+        ' The window closes only after the 0.3-second fade completes.
+        AddHandler storyboard.Completed, Sub(sender, e)
+                                             Me.Close()
+                                         End Sub
 
-            Dim storyboard = CType(Resources("FadeOutStoryboard"), Storyboard)
-            ' The window closes only after the 0.3-second fade completes.
-            AddHandler storyboard.Completed, Sub(sender, e)
-                                                 Me.Close()
-                                             End Sub
+        storyboard.Begin(Me)
+    End Sub
 
-            storyboard.Begin(Me)
-        End Sub
-
-    End Class
-
-End Namespace
+End Class

@@ -4,8 +4,6 @@ Imports System.Windows.Controls
 Imports System.Windows.Threading
 Imports ElbeVex.Core
 
-Namespace ElbeVex.App
-
 Partial Public Class TasksPage
     Inherits Page
 
@@ -393,5 +391,3 @@ Partial Public Class TasksPage
         _refreshTimer.Start()
     End Sub
 End Class
-
-End Namespace

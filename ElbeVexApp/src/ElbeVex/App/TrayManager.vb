@@ -3,7 +3,6 @@ Imports System.Diagnostics
 Imports System.Drawing
 Imports System.Windows.Forms
 Imports System.IO
-Namespace ElbeVex.App
 ''' <summary>
 ''' Manages the tray icon lifecycle and forwards tray actions to the WPF shell.
 ''' </summary>
@@ -169,4 +168,3 @@ Public NotInheritable Class TrayManager
         Return SystemIcons.Application
     End Function
 End Class
-End Namespace

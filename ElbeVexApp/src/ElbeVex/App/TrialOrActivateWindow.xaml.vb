@@ -1,7 +1,6 @@
 Imports System.Windows
 Imports System.Windows.Controls
 
-Namespace ElbeVex.App
 ''' <summary>
 ''' After ShowDialog returns True, read Selection to learn which button was chosen.
 ''' </summary>
@@ -36,4 +35,3 @@ Public Class TrialOrActivateWindow
         Me.Close()
     End Sub
 End Class
-End Namespace

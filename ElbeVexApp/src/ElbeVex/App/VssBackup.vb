@@ -3,7 +3,6 @@ Imports System.Management
 Imports System.Collections.Generic
 Imports ElbeVex.Core
 
-Namespace ElbeVex.App
 Public Class VssBackup
     Implements IDisposable
     Private _disposed As Boolean = False
@@ -116,4 +115,3 @@ Public Class VssBackup
     Public Sub Dispose() Implements IDisposable.Dispose
     End Sub
 End Class
-End Namespace

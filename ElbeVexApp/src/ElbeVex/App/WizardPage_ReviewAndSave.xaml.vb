@@ -2,7 +2,6 @@ Imports ElbeVex.Core
 Imports System.Windows
 Imports System.Windows.Controls
 
-Namespace ElbeVex.App
 Partial Public Class WizardPage_ReviewAndSave
     Inherits Page
     Implements IWizardPage
@@ -223,4 +222,3 @@ Partial Public Class WizardPage_ReviewAndSave
         Return normalized.Substring(0, 8) & "..."
     End Function
 End Class
-End Namespace

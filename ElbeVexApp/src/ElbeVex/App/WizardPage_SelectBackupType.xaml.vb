@@ -2,7 +2,6 @@ Imports ElbeVex.Core
 Imports System.Windows
 Imports System.Windows.Controls
 
-Namespace ElbeVex.App
 Partial Public Class WizardPage_SelectBackupType
     Inherits Page
     Implements IWizardPage
@@ -64,4 +63,3 @@ Partial Public Class WizardPage_SelectBackupType
         End If
     End Sub
 End Class
-End Namespace

@@ -11,7 +11,6 @@ Imports System.Windows.Controls
 Imports ElbeVex.Core
 
 
-Namespace ElbeVex.App
 Partial Public Class WizardPage_SelectDestination
     Inherits Page
     Implements IWizardPage
@@ -878,4 +877,3 @@ Partial Public Class WizardPage_SelectDestination
     End Function
 
 End Class
-End Namespace

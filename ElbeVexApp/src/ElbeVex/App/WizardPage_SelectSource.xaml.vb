@@ -10,8 +10,6 @@ Imports System.Windows.Media.Animation
 Imports ElbeVex.Core
 Imports Microsoft.Win32
 
-Namespace ElbeVex.App
-
 Partial Public Class WizardPage_SelectSource
     Inherits System.Windows.Controls.Page
     Implements IWizardPage
@@ -504,5 +502,3 @@ Partial Public Class WizardPage_SelectSource
     End Class
 
 End Class
-
-End Namespace
