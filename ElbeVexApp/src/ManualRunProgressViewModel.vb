@@ -137,8 +137,8 @@ Public Class ManualRunProgressViewModel
         Dim gap = targetValue - AnimatedProgressValue
         ' Each step covers 18% of the gap, with a minimum of 0.35. A gap of 50 moves 9, and a gap
         ' of 1 moves 0.35. Within 0.15 of the target, the bar lands on it exactly.
-        Dim step_ = Math.Max(0.35, gap * 0.18)
-        Dim nextValue = Math.Min(targetValue, AnimatedProgressValue + step_)
+        Dim stepSize = Math.Max(0.35, gap * 0.18)
+        Dim nextValue = Math.Min(targetValue, AnimatedProgressValue + stepSize)
         If targetValue - nextValue < 0.15 Then
             nextValue = targetValue
         End If
