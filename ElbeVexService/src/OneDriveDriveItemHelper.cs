@@ -235,12 +235,12 @@ namespace ElbeVex.Service
         public static async Task<DriveItem?> GetItemByIdAsync(
             GraphServiceClient client,
             string driveId,
-            string folderId,
+            string itemId,
             Action<object>? configure = null)
         {
-            var effectiveId = string.Equals(folderId, "root", StringComparison.OrdinalIgnoreCase)
+            var effectiveId = string.Equals(itemId, "root", StringComparison.OrdinalIgnoreCase)
                 ? "root"
-                : folderId;
+                : itemId;
 
             return configure is null
                 ? await client.Drives[driveId].Items[effectiveId].GetAsync(requestConfiguration: null)
@@ -250,14 +250,14 @@ namespace ElbeVex.Service
         public static async Task DeleteItemByIdAsync(
             GraphServiceClient client,
             string driveId,
-            string folderId)
+            string itemId)
         {
-            if (string.Equals(folderId, "root", StringComparison.OrdinalIgnoreCase))
+            if (string.Equals(itemId, "root", StringComparison.OrdinalIgnoreCase))
             {
                 throw new InvalidOperationException("Cannot delete the OneDrive root folder.");
             }
 
-            await client.Drives[driveId].Items[folderId].DeleteAsync(requestConfiguration: null);
+            await client.Drives[driveId].Items[itemId].DeleteAsync(requestConfiguration: null);
         }
 
         public static async Task<DriveItem?> CreateChildFolderAsync(

@@ -14,7 +14,7 @@ namespace ElbeVex.Service;
 public class TransferRetryPolicy
 {
     private readonly ILogger<TransferRetryPolicy> _logger;
-    private const int MaxRetries = 3;
+    private const int MaxAttempts = 3;
     private const int InitialRetryDelayMs = 2000;
 
     public TransferRetryPolicy(ILogger<TransferRetryPolicy> logger)
@@ -28,7 +28,7 @@ public class TransferRetryPolicy
 
         Exception? lastError = null;
 
-        for (var attempt = 1; attempt <= MaxRetries; attempt++)
+        for (var attempt = 1; attempt <= MaxAttempts; attempt++)
         {
             cancellationToken.ThrowIfCancellationRequested();
 
@@ -45,10 +45,10 @@ public class TransferRetryPolicy
             {
                 lastError = ex;
 
-                if (attempt >= MaxRetries)
+                if (attempt >= MaxAttempts)
                     break;
 
-                onRetry?.Invoke(ex, attempt, MaxRetries);
+                onRetry?.Invoke(ex, attempt, MaxAttempts);
 
                 if (!string.IsNullOrWhiteSpace(operationName))
                 {
@@ -57,11 +57,10 @@ public class TransferRetryPolicy
                         "Retrying operation {OperationName}. Attempt {Attempt}/{MaxRetries}.",
                         operationName,
                         attempt,
-                        MaxRetries);
+                        MaxAttempts);
                 }
 
-                var delayMs = InitialRetryDelayMs * attempt;
-                await Task.Delay(delayMs, cancellationToken);
+                await Task.Delay(InitialRetryDelayMs * attempt, cancellationToken);
             }
         }
 
@@ -74,7 +73,7 @@ public class TransferRetryPolicy
 
         Exception? lastError = null;
 
-        for (var attempt = 1; attempt <= MaxRetries; attempt++)
+        for (var attempt = 1; attempt <= MaxAttempts; attempt++)
         {
             cancellationToken.ThrowIfCancellationRequested();
 
@@ -90,10 +89,10 @@ public class TransferRetryPolicy
             {
                 lastError = ex;
 
-                if (attempt >= MaxRetries)
+                if (attempt >= MaxAttempts)
                     break;
 
-                onRetry?.Invoke(ex, attempt, MaxRetries);
+                onRetry?.Invoke(ex, attempt, MaxAttempts);
 
                 if (!string.IsNullOrWhiteSpace(operationName))
                 {
@@ -102,11 +101,10 @@ public class TransferRetryPolicy
                         "Retrying operation {OperationName}. Attempt {Attempt}/{MaxRetries}.",
                         operationName,
                         attempt,
-                        MaxRetries);
+                        MaxAttempts);
                 }
 
-                var delayMs = InitialRetryDelayMs * attempt;
-                await Task.Delay(delayMs, cancellationToken);
+                await Task.Delay(InitialRetryDelayMs * attempt, cancellationToken);
             }
         }
 
