@@ -258,7 +258,7 @@ namespace ElbeVex.Service
         {
             if (job.Schedule == null) return false;
 
-            // Check synchronous dictionary state before step processing
+            // A job that is already running is not due again.
             if (_activeJobRegistry.ContainsKey(job.JobId)) return false;
 
             var scheduledToday = DateTime.Today.Add(job.Schedule.RunTime.TimeOfDay);

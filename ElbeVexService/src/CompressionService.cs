@@ -267,8 +267,7 @@ public class CompressionService
 
     private string GetRelativeEntryName(string rootDirectory, string fullPath)
     {
-        string relativePath = Path.GetRelativePath(rootDirectory, fullPath);
-        return relativePath.Replace('\\', '/');
+        return Path.GetRelativePath(rootDirectory, fullPath).Replace('\\', '/');
     }
 
     public long GetFileSize(string filePath)

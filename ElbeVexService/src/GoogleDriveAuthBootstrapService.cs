@@ -43,9 +43,7 @@ namespace ElbeVex.Service
                 using var stream = GoogleOAuthFlowFactory.GetDecryptedSecretStream();
                 var flow = GoogleOAuthFlowFactory.CreateFlow(stream, GetBootstrapTokenDirectory());
 
-                var request = flow.CreateAuthorizationCodeRequest("http://localhost:8080/");
-                var authUrl = request.Build();
-                return Task.FromResult(authUrl.ToString());
+                return Task.FromResult(flow.CreateAuthorizationCodeRequest("http://localhost:8080/").Build().ToString());
             }
             catch (Exception ex)
             {

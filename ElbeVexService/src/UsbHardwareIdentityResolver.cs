@@ -6,7 +6,7 @@ namespace ElbeVex.Service;
 
 /// <summary>
 /// Resolves a stable hardware identifier for a mounted volume root (e.g., D:\).
-/// Uses WMI (System.Management)—Windows-native, no extra dependencies.
+/// Uses WMI (System.Management), Windows only.
 /// </summary>
 public static class UsbHardwareIdentityResolver
 {
@@ -25,11 +25,8 @@ public static class UsbHardwareIdentityResolver
             if (string.IsNullOrWhiteSpace(driveLetter))
                 return string.Empty;
 
-            // logicalDiskDeviceId == "D:"
-            var logicalDiskDeviceId = driveLetter;
-
-            // 1) LogicalDisk -> Partition
-            var partitionDeviceId = GetPartitionDeviceId(logicalDiskDeviceId);
+            // 1) LogicalDisk ("D:") -> Partition
+            var partitionDeviceId = GetPartitionDeviceId(driveLetter);
             if (string.IsNullOrWhiteSpace(partitionDeviceId))
                 return string.Empty;
 
@@ -39,8 +36,7 @@ public static class UsbHardwareIdentityResolver
                 return string.Empty;
 
             // 3) DiskDrive -> PNPDeviceID
-            var pnpDeviceId = GetPnpDeviceId(diskDriveDeviceId);
-            return pnpDeviceId ?? string.Empty;
+            return GetPnpDeviceId(diskDriveDeviceId) ?? string.Empty;
         }
         catch (Exception ex)
         {
