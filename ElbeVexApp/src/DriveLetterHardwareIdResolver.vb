@@ -52,10 +52,10 @@ Friend NotInheritable Class DriveLetterHardwareIdResolver
             Using results = searcher.Get()
                 ' The first association with a parsable Antecedent wins. If a volume spans several
                 ' partitions, only one is followed.
-                For Each obj As ManagementObject In results
+                For Each association As ManagementObject In results
                     ' A bad row is skipped so the remaining rows can still match.
                     Try
-                        Dim antecedent As String = TryCast(obj("Antecedent"), String)
+                        Dim antecedent As String = TryCast(association("Antecedent"), String)
                         If String.IsNullOrWhiteSpace(antecedent) Then
                             Continue For
                         End If
@@ -81,9 +81,9 @@ Friend NotInheritable Class DriveLetterHardwareIdResolver
 
         Using searcher As New ManagementObjectSearcher("root\CIMV2", query)
             Using results = searcher.Get()
-                For Each obj As ManagementObject In results
+                For Each association As ManagementObject In results
                     Try
-                        Dim antecedent As String = TryCast(obj("Antecedent"), String)
+                        Dim antecedent As String = TryCast(association("Antecedent"), String)
                         If String.IsNullOrWhiteSpace(antecedent) Then
                             Continue For
                         End If
@@ -109,9 +109,9 @@ Friend NotInheritable Class DriveLetterHardwareIdResolver
 
         Using searcher As New ManagementObjectSearcher("root\CIMV2", query)
             Using results = searcher.Get()
-                For Each obj As ManagementObject In results
+                For Each diskDrive As ManagementObject In results
                     Try
-                        Dim pnp As String = TryCast(obj("PNPDeviceID"), String)
+                        Dim pnp As String = TryCast(diskDrive("PNPDeviceID"), String)
                         If Not String.IsNullOrWhiteSpace(pnp) Then
                             Return pnp
                         End If

@@ -66,13 +66,12 @@ Friend NotInheritable Class LocalDestinationMetadataHelper
         ' Both sides lose trailing backslashes so the lengths compare. For example, "E:\"
         ' becomes "E:" and "E:\Elite Backups\" becomes "E:\Elite Backups", giving the relative
         ' path "Elite Backups".
-        Dim relNormalized As String = selectedPath.TrimEnd("\"c)
+        Dim selectedPathNormalized As String = selectedPath.TrimEnd("\"c)
 
         ' Selecting the drive root itself gives equal lengths and an empty relative path.
-        If relNormalized.Length > rootNormalized.Length Then
+        If selectedPathNormalized.Length > rootNormalized.Length Then
             ' strip root chars and any leading backslashes
-            Dim tail As String = relNormalized.Substring(rootNormalized.Length)
-            job.LocalRelativePath = tail.TrimStart("\"c)
+            job.LocalRelativePath = selectedPathNormalized.Substring(rootNormalized.Length).TrimStart("\"c)
         Else
             job.LocalRelativePath = String.Empty
         End If

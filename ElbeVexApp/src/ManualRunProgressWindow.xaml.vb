@@ -9,7 +9,7 @@ Public Class ManualRunProgressWindow
     Private ReadOnly _viewModel As ManualRunProgressViewModel
     Private ReadOnly _startTime As DateTime
 
-    Private _summaryInjected As Boolean = False
+    Private _fileCountHeaderInjected As Boolean = False
     Private _finalSummaryInjected As Boolean = False
     Private _stopRequested As Boolean = False
 
@@ -78,9 +78,9 @@ Public Class ManualRunProgressWindow
     End Sub
 
     Private Sub Job_PropertyChanged(sender As Object, e As PropertyChangedEventArgs)
-        If Not _summaryInjected AndAlso e.PropertyName = NameOf(Core.BackupJob.FileCount) Then
+        If Not _fileCountHeaderInjected AndAlso e.PropertyName = NameOf(Core.BackupJob.FileCount) Then
             If _job.FileCount > 0 Then
-                _summaryInjected = True
+                _fileCountHeaderInjected = True
 
                 ' The header goes in at positions 0 to 2 so it stays at the top however many lines
                 ' are already logged. It is written once, and only after FileCount first becomes

@@ -30,11 +30,11 @@ Friend NotInheritable Class NetworkShareAccessTester
         ' Only a connection made by this call is cancelled afterwards. If connecting fails,
         ' the method throws before the Try, so there is nothing to clean up.
         Dim didCreateTemporaryConnection As Boolean = False
-        Dim normalizedUsername As String = BuildQualifiedUsername(username, domain)
+        Dim qualifiedUsername As String = BuildQualifiedUsername(username, domain)
 
         Dim connectResult As Integer = WNetAddConnection2(networkResource,
                                                           password,
-                                                          normalizedUsername,
+                                                          qualifiedUsername,
                                                           CONNECT_TEMPORARY)
 
         If connectResult = NO_ERROR Then
@@ -60,10 +60,7 @@ Friend NotInheritable Class NetworkShareAccessTester
             If didCreateTemporaryConnection Then
                 ' Flags 0 leaves the user profile untouched, and True forces the cancel even
                 ' if files remain open.
-                Dim disconnectResult As Integer = WNetCancelConnection2(shareRoot, 0, True)
-
-                If disconnectResult <> NO_ERROR AndAlso disconnectResult <> ERROR_NOT_CONNECTED Then
-                End If
+                WNetCancelConnection2(shareRoot, 0, True)
             End If
         End Try
     End Sub
@@ -125,5 +122,4 @@ Friend NotInheritable Class NetworkShareAccessTester
     Private Const CONNECT_TEMPORARY As Integer = 4
     Private Const NO_ERROR As Integer = 0
     Private Const ERROR_SESSION_CREDENTIAL_CONFLICT As Integer = 1219
-    Private Const ERROR_NOT_CONNECTED As Integer = 2250
 End Class

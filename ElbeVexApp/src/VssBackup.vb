@@ -34,17 +34,17 @@ Public Class VssBackup
             Dim scope As New ManagementScope("\\.\root\cimv2", options)
             scope.Connect()
 
-            Using processMethods As New ManagementClass(scope, New ManagementPath("Win32_ShadowCopy"), Nothing)
+            Using shadowCopyClass As New ManagementClass(scope, New ManagementPath("Win32_ShadowCopy"), Nothing)
 
                 ' Prepare input parameters for Win32_ShadowCopy.Create
-                Dim inParams = processMethods.GetMethodParameters("Create")
+                Dim inParams = shadowCopyClass.GetMethodParameters("Create")
                 ' ClientAccessible makes a persistent snapshot that outlives this call and must be
                 ' deleted explicitly.
                 inParams("Context") = "ClientAccessible"
                 inParams("Volume") = sourceVolume
 
                 ' Invoke the create method
-                Dim outParams = processMethods.InvokeMethod("Create", inParams, Nothing)
+                Dim outParams = shadowCopyClass.InvokeMethod("Create", inParams, Nothing)
                 Dim returnValue = Convert.ToUInt32(outParams("ReturnValue"))
 
                 ' A non-zero code from Create means failure. It is logged here and then logged
@@ -62,8 +62,8 @@ Public Class VssBackup
                 ' Find the newly created snapshot path
                 Dim searchQuery = New ObjectQuery($"SELECT * FROM Win32_ShadowCopy WHERE ID = '{shadowID}'")
                 Using searcher As New ManagementObjectSearcher(scope, searchQuery), results As ManagementObjectCollection = searcher.Get()
-                    For Each obj As ManagementObject In results
-                        Dim dev = obj("DeviceObject").ToString()
+                    For Each shadowCopy As ManagementObject In results
+                        Dim deviceObject = shadowCopy("DeviceObject").ToString()
                         ' Only snapshots whose device path was found are registered, so cleanup
                         ' touches only those.
                         _activeSnapshots.Add(shadowID)
@@ -71,7 +71,7 @@ Public Class VssBackup
                         LoggingProvider.LogInfo($"VSS Created: {shadowID} for volume {volume}")
                         ' A trailing backslash lets callers append relative paths directly, for
                         ' example the device path plus "Users\a.txt".
-                        Return If(dev.EndsWith("\"), dev, dev & "\")
+                        Return If(deviceObject.EndsWith("\"), deviceObject, deviceObject & "\")
                     Next
                 End Using
             End Using
@@ -98,8 +98,8 @@ Public Class VssBackup
             For Each shadowID In _activeSnapshots.ToList() ' Work on copy
                 Dim searchQuery = New ObjectQuery($"SELECT * FROM Win32_ShadowCopy WHERE ID = '{shadowID}'")
                 Using searcher As New ManagementObjectSearcher(scope, searchQuery), results As ManagementObjectCollection = searcher.Get()
-                    For Each obj As ManagementObject In results
-                        obj.Delete()
+                    For Each shadowCopy As ManagementObject In results
+                        shadowCopy.Delete()
                         LoggingProvider.LogInfo($"VSS Purged: {shadowID}")
                     Next
                 End Using

@@ -294,11 +294,11 @@ Partial Public Class WizardPage_SelectSource
 
         If String.IsNullOrWhiteSpace(sourcePath) OrElse String.IsNullOrWhiteSpace(shareRoot) Then Return False
 
-        Dim sourceRoot As String = sourcePath.Trim().TrimEnd("\"c)
-        Dim sharePathRoot As String = shareRoot.Trim().TrimEnd("\"c)
+        Dim trimmedSourcePath As String = sourcePath.Trim().TrimEnd("\"c)
+        Dim trimmedShareRoot As String = shareRoot.Trim().TrimEnd("\"c)
         ' Appending "\" prevents \\srv\share from claiming \\srv\share2. The share root itself
         ' counts as under its own root.
-        Return sourceRoot.Equals(sharePathRoot, StringComparison.OrdinalIgnoreCase) OrElse sourceRoot.StartsWith(sharePathRoot & "\", StringComparison.OrdinalIgnoreCase)
+        Return trimmedSourcePath.Equals(trimmedShareRoot, StringComparison.OrdinalIgnoreCase) OrElse trimmedSourcePath.StartsWith(trimmedShareRoot & "\", StringComparison.OrdinalIgnoreCase)
 
     End Function
 
