@@ -216,7 +216,7 @@ Public Class CloudDestinationWorkflowService
     ''' <summary>
     ''' This is OneDrive only. Passing Nothing as the parent lists the top level of the drive.
     ''' </summary>
-    Public Async Function GetRootFoldersAsync(currentCloudAccountId As String) As Task(Of List(Of CloudFolder))
+    Public Async Function GetOneDriveRootFoldersAsync(currentCloudAccountId As String) As Task(Of List(Of CloudFolder))
         Dim preparedCloudAccountId As String = Await EnsureOneDriveReadyAsync(currentCloudAccountId).ConfigureAwait(True)
 
         Dim folders As List(Of CloudFolder) = Await _pipeClient.ListOneDriveFoldersAsync(
@@ -233,7 +233,7 @@ Public Class CloudDestinationWorkflowService
     ''' <summary>
     ''' No readiness check runs here; the id should come from an earlier preparation step.
     ''' </summary>
-    Public Async Function GetChildFoldersAsync(preparedCloudAccountId As String, parentFolderId As String) As Task(Of List(Of CloudFolder))
+    Public Async Function GetOneDriveChildFoldersAsync(preparedCloudAccountId As String, parentFolderId As String) As Task(Of List(Of CloudFolder))
         If String.IsNullOrWhiteSpace(preparedCloudAccountId) Then
             Throw New ArgumentException("Prepared cloud account id is required.", NameOf(preparedCloudAccountId))
         End If
@@ -250,7 +250,7 @@ Public Class CloudDestinationWorkflowService
         ToList()
     End Function
 
-    Public Async Function CreateFolderInParentAsync(preparedCloudAccountId As String, parentFolderId As String, folderName As String) As Task(Of CloudFolder)
+    Public Async Function CreateOneDriveFolderInParentAsync(preparedCloudAccountId As String, parentFolderId As String, folderName As String) As Task(Of CloudFolder)
         If String.IsNullOrWhiteSpace(preparedCloudAccountId) Then
             Throw New ArgumentException("Prepared cloud account id is required.", NameOf(preparedCloudAccountId))
         End If

@@ -327,10 +327,9 @@ Public Class CloudFolderPickerWindow
                 createDialog.DialogSubtitleText = "Enter a name for the new cloud folder."
             End If
 
-            Dim createResult As Boolean? = createDialog.ShowDialog()
             ' Cancelling or entering a blank name exits early, but Finally still calls
             ' HideLoading, which only re-enables the buttons.
-            If Not createResult Then Exit Sub
+            If Not createDialog.ShowDialog() Then Exit Sub
 
             Dim newFolderName As String = createDialog.FolderName
             If String.IsNullOrWhiteSpace(newFolderName) Then Exit Sub

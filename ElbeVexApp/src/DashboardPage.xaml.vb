@@ -39,15 +39,15 @@ Public Class DashboardPage
         ' Invoke runs synchronously on the UI thread, so this can be called from any thread.
         Me.Dispatcher.Invoke(Sub()
                                  If isHealthy Then
-                                     Dim grnBrush = CType(Me.FindResource("BrandGreenBrush"), Brush)
-                                     dotEngineStatus.Fill = grnBrush
+                                     Dim greenBrush = CType(Me.FindResource("BrandGreenBrush"), Brush)
+                                     dotEngineStatus.Fill = greenBrush
                                      txtEngineStatusText.Text = "ONLINE"
-                                     txtEngineStatusText.Foreground = grnBrush
+                                     txtEngineStatusText.Foreground = greenBrush
                                  Else
-                                     Dim orgBrush = CType(Me.FindResource("BrandOrangeBrush"), Brush)
-                                     dotEngineStatus.Fill = orgBrush
+                                     Dim orangeBrush = CType(Me.FindResource("BrandOrangeBrush"), Brush)
+                                     dotEngineStatus.Fill = orangeBrush
                                      txtEngineStatusText.Text = "OFFLINE"
-                                     txtEngineStatusText.Foreground = orgBrush
+                                     txtEngineStatusText.Foreground = orangeBrush
                                  End If
                              End Sub)
     End Sub
@@ -115,8 +115,7 @@ Public Class DashboardPage
                 ' and the next is tried.
                 For Each act In gdriveAccounts
                     Try
-                        Dim isGoogleValid = Await GoogleAuthHelper.IsTokenValidAsync(act)
-                        If isGoogleValid Then
+                        If Await GoogleAuthHelper.IsTokenValidAsync(act) Then
                             hasGdrive = True
                             Exit For
                         End If
@@ -129,8 +128,7 @@ Public Class DashboardPage
             If onedriveAccounts IsNot Nothing Then
                 For Each act In onedriveAccounts
                     Try
-                        Dim isOneDriveValid = Await OneDriveOAuthHelper.IsTokenValidAsync(act)
-                        If isOneDriveValid Then
+                        If Await OneDriveOAuthHelper.IsTokenValidAsync(act) Then
                             hasOnedrive = True
                             Exit For
                         End If

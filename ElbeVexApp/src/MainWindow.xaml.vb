@@ -52,8 +52,7 @@ Partial Public Class MainWindow
 
             ' A relative pack URI into this assembly, so each page file must be compiled into
             ' ElbeVex.App.
-            Dim uriString As String = $"/ElbeVex.App;component/{pageName}"
-            Dim navigationUri As New Uri(uriString, UriKind.Relative)
+            Dim navigationUri As New Uri($"/ElbeVex.App;component/{pageName}", UriKind.Relative)
             MainContentFrame.Navigate(navigationUri)
 
             ' The heading changes only after Navigate returns, so a failed navigation leaves the

@@ -117,9 +117,7 @@ Partial Public Class NetworkSourcePathDialog
             Return False
         End If
 
-        Dim extractedRoot As String = ExtractShareRoot(path)
-
-        Return Not String.IsNullOrWhiteSpace(extractedRoot)
+        Return Not String.IsNullOrWhiteSpace(ExtractShareRoot(path))
     End Function
 
     ''' <summary>

@@ -91,7 +91,7 @@ Partial Public Class WizardPage_SelectDestination
                    Not String.IsNullOrWhiteSpace(_job.CloudAccountId)
         End If
 
-        ' Keep the old behavior for anything unexpected.
+        ' Any other provider needs only a folder Id.
         Return _selectedFolder IsNot Nothing AndAlso
                Not String.IsNullOrWhiteSpace(_selectedFolder.Id)
     End Function
@@ -593,7 +593,7 @@ Partial Public Class WizardPage_SelectDestination
     End Function
 
     ''' <summary>
-    ''' Handles what happens when you pick a different Google account in the dropdown. It groups things up based on what you chose.
+    ''' Handles what happens when you pick a different Google account in the dropdown.
     ''' </summary>
     Private Sub GoogleAccountComboBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         If Not _isUiInitialized Then Return
@@ -626,7 +626,7 @@ Partial Public Class WizardPage_SelectDestination
     End Sub
 
     ''' <summary>
-    ''' Handles what happens when you pick a different OneDrive account in the dropdown. It groups things up based on what you chose.
+    ''' Handles what happens when you pick a different OneDrive account in the dropdown.
     ''' </summary>
     Private Sub OneDriveAccountComboBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         If Not _isUiInitialized Then Return
@@ -802,16 +802,15 @@ Partial Public Class WizardPage_SelectDestination
                 Dim picker As New CloudFolderPickerWindow(
                     ProviderType.OneDrive,
                     _job.CloudAccountId,
-                    Async Function() Await _cloudDestinationWorkflowService.GetRootFoldersAsync(_job.CloudAccountId),
-                    Async Function(parentFolderId As String) Await _cloudDestinationWorkflowService.GetChildFoldersAsync(_job.CloudAccountId, parentFolderId),
-                    Async Function(parentFolderId As String, folderName As String) Await _cloudDestinationWorkflowService.CreateFolderInParentAsync(_job.CloudAccountId, parentFolderId, folderName)) With {
+                    Async Function() Await _cloudDestinationWorkflowService.GetOneDriveRootFoldersAsync(_job.CloudAccountId),
+                    Async Function(parentFolderId As String) Await _cloudDestinationWorkflowService.GetOneDriveChildFoldersAsync(_job.CloudAccountId, parentFolderId),
+                    Async Function(parentFolderId As String, folderName As String) Await _cloudDestinationWorkflowService.CreateOneDriveFolderInParentAsync(_job.CloudAccountId, parentFolderId, folderName)) With {
                     .Owner = Window.GetWindow(Me)
                 }
 
-                Dim dialogResult As Boolean? = picker.ShowDialog()
                 ' Cancelling or returning a folder with no Id leaves _selectedFolder as it was.
                 ' Only the button state and navigation are refreshed.
-                If dialogResult <> True OrElse picker.SelectedFolder Is Nothing OrElse String.IsNullOrWhiteSpace(picker.SelectedFolder.Id) Then
+                If picker.ShowDialog() <> True OrElse picker.SelectedFolder Is Nothing OrElse String.IsNullOrWhiteSpace(picker.SelectedFolder.Id) Then
                     UpdateCreateFolderAvailability()
                     NotifyWizard()
                     Return
@@ -839,8 +838,7 @@ Partial Public Class WizardPage_SelectDestination
                     .Owner = Window.GetWindow(Me)
                 }
 
-                Dim dialogResult As Boolean? = picker.ShowDialog()
-                If dialogResult <> True OrElse picker.SelectedFolder Is Nothing OrElse String.IsNullOrWhiteSpace(picker.SelectedFolder.Id) Then
+                If picker.ShowDialog() <> True OrElse picker.SelectedFolder Is Nothing OrElse String.IsNullOrWhiteSpace(picker.SelectedFolder.Id) Then
                     UpdateCreateFolderAvailability()
                     NotifyWizard()
                     Return

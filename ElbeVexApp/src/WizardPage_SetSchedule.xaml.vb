@@ -134,7 +134,7 @@ Partial Public Class WizardPage_SetSchedule
     End Sub
 
     Private Sub Selection_Changed(sender As Object, e As SelectionChangedEventArgs)
-        ' This triggers the wizard to enable the Finish button
+        ' This triggers the wizard to enable the Next button
         NotifyWizard()
     End Sub
 End Class

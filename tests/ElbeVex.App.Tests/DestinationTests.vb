@@ -26,10 +26,10 @@ Public Class DestinationTests
             repository.AddOrUpdateAccount(New CloudAccount With {.AccountId = "onedrive1", .ProviderType = ProviderType.OneDrive, .IsActive = False})
             Dim service As New CloudDestinationWorkflowService(New BackupPipeClient(), repository)
 
-            Assert.Contains("select a OneDrive account", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() service.GetRootFoldersAsync(""))).Message)
-            Assert.Contains("could not be found", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() service.GetRootFoldersAsync("missing"))).Message)
-            Assert.Contains("not a OneDrive account", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() service.GetRootFoldersAsync("google1"))).Message)
-            Assert.Contains("inactive", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() service.GetRootFoldersAsync("onedrive1"))).Message)
+            Assert.Contains("select a OneDrive account", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() service.GetOneDriveRootFoldersAsync(""))).Message)
+            Assert.Contains("could not be found", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() service.GetOneDriveRootFoldersAsync("missing"))).Message)
+            Assert.Contains("not a OneDrive account", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() service.GetOneDriveRootFoldersAsync("google1"))).Message)
+            Assert.Contains("inactive", (Await Assert.ThrowsAnyAsync(Of Exception)(Function() service.GetOneDriveRootFoldersAsync("onedrive1"))).Message)
         Finally
             File.Delete(accountsFile)
         End Try
