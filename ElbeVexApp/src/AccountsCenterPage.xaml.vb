@@ -29,7 +29,7 @@ Partial Public Class AccountsCenterPage
     ''' <summary>
     ''' One repository instance serves the whole page and is passed to the Google helper calls.
     ''' </summary>
-    Private ReadOnly _cloudAccountRepository As New Global.ElbeVex.Core.CloudAccountRepository()
+    Private ReadOnly _cloudAccountRepository As New CloudAccountRepository()
     Private ReadOnly _pipeClient As New BackupPipeClient()
 
     Public Sub New()
@@ -253,8 +253,8 @@ Partial Public Class AccountsCenterPage
         End If
     End Sub
 
-    Private Function ConfirmUnlink(providerName As String) As MessageBoxResult
-        Dim message = $"Are you sure you want to remove your {providerName} account?" & Environment.NewLine &
+    Private Function ConfirmUnlink(accountDisplayName As String) As MessageBoxResult
+        Dim message = $"Are you sure you want to remove your {accountDisplayName} account?" & Environment.NewLine &
                       Environment.NewLine &
                       "Removing this account will break existing backup jobs assigned to this account." & Environment.NewLine &
                       "To keep existing backup jobs working, use 'Re-link Account' instead of removing the account."

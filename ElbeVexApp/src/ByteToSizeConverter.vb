@@ -19,7 +19,7 @@ Public Class ByteToSizeConverter
         ' The value is parsed from its ToString form, so integers of any type work. Fractional or
         ' out-of-range values fail to parse and show "0.00 B".
         If Long.TryParse(value.ToString(), bytes) Then
-            Return Global.ElbeVex.Core.LoggingProvider.FormatSize(bytes)
+            Return LoggingProvider.FormatSize(bytes)
         End If
 
         Return "0.00 B"

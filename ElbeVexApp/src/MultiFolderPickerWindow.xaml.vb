@@ -127,7 +127,7 @@ Partial Public Class MultiFolderPickerWindow
     End Sub
     Private Sub OnFolderSelectionChanged(sender As Object, e As EventArgs)
         If _mode = FolderPickerMode.Source Then
-            Call UpdateSelectionState()
+            UpdateSelectionState()
         End If
     End Sub
 
@@ -151,7 +151,7 @@ Partial Public Class MultiFolderPickerWindow
 
             Case FolderPickerMode.Source
                 Dim selectedList As New List(Of String)
-                Call GetCheckedPaths(_rootNodes, selectedList)
+                GetCheckedPaths(_rootNodes, selectedList)
 
                 Dim normalized = NormalizePaths(selectedList)
                 Dim selectedCount As Integer = normalized.Count
@@ -331,7 +331,7 @@ Partial Public Class MultiFolderPickerWindow
             ' The checked paths are collected again at click time rather than reused from the
             ' last count.
             Dim allCheckedPaths As New List(Of String)
-            Call GetCheckedPaths(_rootNodes, allCheckedPaths)
+            GetCheckedPaths(_rootNodes, allCheckedPaths)
             Dim normalized = NormalizePaths(allCheckedPaths)
             If normalized.Count = 0 Then
                 ' No folders checked → do nothing
@@ -378,7 +378,7 @@ Partial Public Class MultiFolderPickerWindow
     ''' </summary>
     Private Sub GetCheckedPaths(
     nodes As IEnumerable(Of FolderTreeNode),
-    ByRef pathList As List(Of String))
+    pathList As List(Of String))
 
         For Each n In nodes
             If n IsNot Nothing Then
@@ -390,7 +390,7 @@ Partial Public Class MultiFolderPickerWindow
                 ' Only children already in the node's list are visited, so folders under a
                 ' node that was never expanded add nothing.
                 If n.Children.Count > 0 Then
-                    Call GetCheckedPaths(n.Children, pathList)
+                    GetCheckedPaths(n.Children, pathList)
                 End If
             End If
         Next n

@@ -27,11 +27,11 @@ Public Class SizeComparisonConverter
 
             ' If source size is 0, only show destination size
             If sourceSize = 0 Then
-                Return Global.ElbeVex.Core.LoggingProvider.FormatSize(destSize)
+                Return LoggingProvider.FormatSize(destSize)
             End If
 
-            Dim sourceFormatted As String = Global.ElbeVex.Core.LoggingProvider.FormatSize(sourceSize)
-            Dim destFormatted As String = Global.ElbeVex.Core.LoggingProvider.FormatSize(destSize)
+            Dim sourceFormatted As String = LoggingProvider.FormatSize(sourceSize)
+            Dim destFormatted As String = LoggingProvider.FormatSize(destSize)
 
             Return $"{sourceFormatted} → {destFormatted}"
         Catch

@@ -9,7 +9,7 @@ Partial Public Class TasksPage
 
 
     Private ReadOnly _pipeClient As New BackupPipeClient()
-    Private ReadOnly _cloudAccountRepository As New Global.ElbeVex.Core.CloudAccountRepository()
+    Private ReadOnly _cloudAccountRepository As New CloudAccountRepository()
     Private WithEvents _refreshTimer As New DispatcherTimer()
     Private _isSyncing As Boolean = False
     Private _lastManualActionTime As DateTime = DateTime.MinValue
@@ -165,7 +165,7 @@ Partial Public Class TasksPage
 
         Try
             _lastManualActionTime = DateTime.Now
-            Dim selectedLogId = ""
+            Dim vssSnapshotPath = ""
             selectedJob.LiveLog.Clear()
             selectedJob.ProgressValue = 0
             selectedJob.FileCount = 0
@@ -198,7 +198,7 @@ Partial Public Class TasksPage
 
             If Not Await _pipeClient.RunNowAsync(
                     selectedJob.JobId,
-                    selectedLogId) Then Throw New Exception("The backup service did not start the job.")
+                    vssSnapshotPath) Then Throw New Exception("The backup service did not start the job.")
 
             BackupProgressSnapshotStore.Instance.SyncFromJob(selectedJob)
 
